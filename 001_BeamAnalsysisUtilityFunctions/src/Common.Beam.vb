@@ -107,6 +107,7 @@ Module CombinMatrixModule
         Next
 
         ExistData = ""
+        DataCount = 0
         For i = 0 To GlobalArgsCount - 1
             If ArgObject(i).DataType = DType.SYS Then
                 CellCountVert = StrRow(ArgObject(i).Data)
@@ -122,7 +123,7 @@ Module CombinMatrixModule
                 AddN = Data.Replace("sys(", "")
                 NewData = Mid(AddN, 1, Len(AddN) - CellCountLen)
                 ExistData = If(ExistData = "", NewData, ExistData & DataSep & NewData)
-                DataCount += StrRow(ArgObject(i).Data)
+                DataCount += StrRow(Data)
 
             ElseIf ArgObject(i).DataType = DType.MAT Then
                 NewData = ArgObject(i).Data

@@ -24,6 +24,7 @@ Module CommonModule
         Return temp
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Public Function SMathString(s As String) As String
         ' Chr(34) is a double quote, so the text reaches SMath as a string literal.
         Return Chr(34) & s & Chr(34)

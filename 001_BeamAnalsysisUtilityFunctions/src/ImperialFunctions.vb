@@ -10,6 +10,7 @@ Module ImperialFunctions
         Return ChrW(CInt("&H" + val))
     End Function
 
+    <System.Runtime.CompilerServices.Extension>
     Function EmulateUnicode(ByVal Str As String) As String
         On Error Resume Next
         Dim Val As String

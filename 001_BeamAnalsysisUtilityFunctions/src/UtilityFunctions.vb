@@ -29,4 +29,37 @@ Module UtilityFunctions
         Data = CleanedData
     End Sub
 
+    ''' <summary>
+    ''' Appends Value to the end of List; an empty list is one declared with upper bound -1.
+    ''' </summary>
+    Public Sub PushStringArray(ByRef List() As String, ByVal Value As String)
+        ReDim Preserve List(UBound(List) + 1)
+        List(UBound(List)) = Value
+    End Sub
+
+    Public Sub PushDoubleArray(ByRef List() As Double, ByVal Value As Double)
+        ReDim Preserve List(UBound(List) + 1)
+        List(UBound(List)) = Value
+    End Sub
+
+    Public Sub PushIntegerArray(ByRef List() As Integer, ByVal Value As Integer)
+        ReDim Preserve List(UBound(List) + 1)
+        List(UBound(List)) = Value
+    End Sub
+
+    ''' <summary>
+    ''' The number of elements, so List(CurrentDListIndex(List) - 1) is the last one.
+    ''' </summary>
+    Public Function CurrentDListIndex(ByVal List() As Double) As Integer
+        Return UBound(List) + 1
+    End Function
+
+    Public Function IsValidDList(ByVal List() As Double) As Boolean
+        Return List IsNot Nothing AndAlso List.Length > 0
+    End Function
+
+    Public Function IsValidSList(ByVal List() As String) As Boolean
+        Return List IsNot Nothing AndAlso List.Length > 0
+    End Function
+
 End Module

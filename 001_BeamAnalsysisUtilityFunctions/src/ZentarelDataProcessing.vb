@@ -440,6 +440,12 @@ Module ZentarelDataProcessing
 
     End Sub
 
+    Enum pIndex
+        Part_1 = 1
+        Part_2
+        Part_3
+    End Enum
+
     Function BW_GetArg(ByVal x As String, ByVal Index As Integer) As String
 
         Dim N1, N2 As Integer

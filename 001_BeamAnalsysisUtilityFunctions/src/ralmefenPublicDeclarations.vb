@@ -35,6 +35,13 @@ Module ralmefenPublicDeclarations
     Public RotList As Double()
     Public R As Double()
     Public AnalysisOption As Integer
+    ''' <summary>
+    ''' Beam is 0, the value of the never-assigned AnalysisOption; Foundation is the settlement run.
+    ''' </summary>
+    Public Enum AnalysisOptions
+        Beam = 0
+        Foundation = SETTLEMENTS
+    End Enum
 
     Public DOF As Integer
     Public Indx() As Integer

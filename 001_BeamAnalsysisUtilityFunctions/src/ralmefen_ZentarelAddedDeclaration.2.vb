@@ -1,12 +1,9 @@
-Module ralmefen_ZentarelAddedDeclaration
+Partial Module ralmefen_ZentarelAddedDeclaration
 
 #Region "Constants"
 
 #Region "Plot"
     Public Const Linear As Integer = 1
-    Public UPIsPOSITIVE As Boolean
-    Public CounterClockWiseIsPOSITIVE As Boolean
-    Public NpointsSpan As Integer
     Public Const MinNpointsSpan As Integer = 100
 #End Region
 
@@ -48,6 +45,9 @@ Module ralmefen_ZentarelAddedDeclaration
         Dim Wb As Double
         Dim Lb As Double
     End Structure
+    ''' <summary>
+    ''' Wa at position La, for point loads and moments.
+    ''' </summary>
     Public Structure mpData
         Dim Wa As Double
         Dim La As Double

@@ -1,18 +1,7 @@
 Imports SMath.Math
 Imports SMath.Manager
 
-Module ralmefen_ZentarelAddedDeclaration
-
-    Public Structure uData
-        Public Wa, Wb, La, Lb As Double
-    End Structure
-
-    ''' <summary>
-    ''' Wa at position La, for point loads and moments.
-    ''' </summary>
-    Public Structure mpData
-        Public Wa, La As Double
-    End Structure
+Partial Module ralmefen_ZentarelAddedDeclaration
 
     'Global UV resolution
     Public Deg_Res As Double = 1.0
