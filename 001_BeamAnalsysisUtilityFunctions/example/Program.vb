@@ -28,7 +28,7 @@ Module Program
                     Console.WriteLine(line & " " & value.ToString())
                 Else
                     Dim inUnit As Double = value.ToDouble() / Computation.NumericCalculation(New Entry(unit), store).obj.ToDouble()
-                    Console.WriteLine(line & " " & inUnit.ToString("R", Globalization.CultureInfo.InvariantCulture) & " " & unit)
+                    Console.WriteLine(line.Substring(0, at + 1) & " " & inUnit.ToString("R", Globalization.CultureInfo.InvariantCulture) & " " & unit)
                 End If
             Catch ex As Exception
                 Console.WriteLine(line & "  error: " & ex.Message)

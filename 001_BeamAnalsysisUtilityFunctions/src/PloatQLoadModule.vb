@@ -168,15 +168,15 @@ Friend Module PloatQLoadModule
             Load.Sign = Math.Sign(Load.Q)
             Points(Numb) = Load
             Numb += 1
-            ' Dx and Sx hold messages set by the extract calls, and a non-empty one ends parsing
+            ' Dx, Sx and Ex hold messages set by the extract calls, and a non-empty one ends parsing
             ' with that message.
-            If Dx <> "" Or Sx <> "" Or Sx <> "" Then
+            If Dx <> "" Or Sx <> "" Or Ex <> "" Then
                 If Dx <> "" And Sx <> "" Then
                     Return New QLoadData With {.QX = Points, .ErrMsg = " │" + Dx + "! │" + Sx + "!", .ValidData = False}
                 ElseIf Dx <> "" Then
                     Return New QLoadData With {.QX = Points, .ErrMsg = " │" + Dx + "!", .ValidData = False}
                 Else
-                    Return New QLoadData With {.QX = Points, .ErrMsg = " │" + Sx + "!", .ValidData = False}
+                    Return New QLoadData With {.QX = Points, .ErrMsg = " │" + If(Sx <> "", Sx, Ex) + "!", .ValidData = False}
                 End If
             End If
         Next

@@ -258,14 +258,14 @@ Module PlotTLoadModule
             j += 1
             ' Stops at the first column with a bad value and returns the partly filled array;
             ' later entries stay zero.
-            If Merror <> "" Or QError <> "" Or QError <> "" Then
+            If Merror <> "" Or QError <> "" Or tError <> "" Then
                 GetTLoadData.QX = QXLoc
                 If Merror <> "" And QError <> "" Then
                     GetTLoadData.ErrMsg = " │" & Merror & "! │" & QError & "!"
                 ElseIf Merror <> "" Then
                     GetTLoadData.ErrMsg = " │" & Merror & "!"
                 Else
-                    GetTLoadData.ErrMsg = " │" & QError & "!"
+                    GetTLoadData.ErrMsg = " │" & If(QError <> "", QError, tError) & "!"
                 End If
                 GetTLoadData.ValidData = False
                 Exit Function

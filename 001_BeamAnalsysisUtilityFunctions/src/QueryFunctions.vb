@@ -58,9 +58,10 @@ Module QueryFunctions
             ' from zero.
             AcConst = Mid(RText, 1, RText.Length - AvalChars).Replace("sys(", "").Replace(StrDat & "mat", "!mat").Split("!"c)
             ReactionText = AcConst(DataIndex).Replace("mat(", "").Replace(")", "")
-            ' Only the first character of the separator splits the values. The resulting list
-            ' alternates position and value.
+            ' Only the first character of the separator splits the values. Once the row and column
+            ' counts are dropped, the list alternates position and value.
             Rvals = ReactionText.Split(StrDat(0))
+            ReDim Preserve Rvals(UBound(Rvals) - 2)
 
             FoundMatch = Interpolator.FindMatch(context, Rvals, Dist, 0, 3)
 

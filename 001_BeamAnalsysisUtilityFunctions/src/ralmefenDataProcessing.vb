@@ -65,6 +65,14 @@ Module ralmefenDataProcessing
         SplitToTDataList(TLoadData, context, tLoadLst, tLn)
         SplitToUDataList(ULoadData, context, uLoadLst, uLn)
         SplitToMDataList(MLoadData, context, mLoadLst, mLn)
+        ' As in Zentarel_PerformAnalysis, uLoadLst and tLn stand from here on for the uniform and
+        ' trapezoidal loads together.
+        If tLn > 0 And uLn > 0 Then
+            MergeTDataList(tLoadLst, uLoadLst, uLoadLst)
+        ElseIf tLn > 0 Then
+            uLoadLst = tLoadLst
+        End If
+        tLn += uLn
         '#################### ####################
         ReDim ELst(UBound(SpanLst, 1))
         ReDim ILst(UBound(SpanLst, 1))
@@ -688,10 +696,11 @@ Module ralmefenDataProcessing
             Copy1dArray(ReactionVector, JointDisplVector)
             SolveEquationsLU(stiff, JointDisplVector) 'performs linear matrix solver -- LU decompostion method
 
-            ''JointDisplVector contains the answers
+            ''JointDisplVector contains the answers from index 1; they move back to a 0-based list
             For i = 0 To DOF - 1
-                JointDisplVector(i) = -JointDisplVector(i)
+                JointDisplVector(i) = -JointDisplVector(i + 1)
             Next i
+            ReDim Preserve JointDisplVector(DOF - 1)
         End If
 
         For i = 0 To DOF - 1

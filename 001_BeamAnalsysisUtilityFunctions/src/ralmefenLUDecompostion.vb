@@ -171,7 +171,7 @@ Module ralmefenLUDecompostion
 
         For i = 1 To NMax1
             For j = 1 To NMax2
-                a1(i, j) = a(i - Delta1, j - Delta2)
+                a1(i, j) = a(i + Delta1, j + Delta2)
             Next
         Next
     End Sub
@@ -183,10 +183,10 @@ Module ralmefenLUDecompostion
         NMax1 = UBound(a, 1) - LBound(a, 1) + 1
         ReDim a1(NMax1)
         For i = 1 To NMax1
-            a1(i) = a(i - Delta1)
+            a1(i) = a(i + Delta1)
         Next
     End Sub
-    Sub Copy1dArrayInt(ByVal a() As Integer, ByVal a1() As Integer)
+    Sub Copy1dArrayInt(ByVal a() As Integer, ByRef a1() As Integer)
         'dims- UBound(a)
         Dim i As Integer
         Dim Delta1 As Integer, NMax1 As Integer
@@ -194,7 +194,7 @@ Module ralmefenLUDecompostion
         NMax1 = UBound(a, 1) - LBound(a, 1) + 1
         ReDim a1(NMax1)
         For i = 1 To NMax1
-            a1(i) = a(i - Delta1)
+            a1(i) = a(i + Delta1)
         Next
     End Sub
     Sub SolveEquationsLU(ByVal a(,) As Double, ByVal b() As Double)
@@ -211,9 +211,9 @@ Module ralmefenLUDecompostion
 
         ' LuDcmp overwrites its matrix, so it works on copies. The untouched a is needed by
         ' Mprove, and b0 keeps the original right-hand side.
-        Call Copy2dArray(a, a0)
-        Call Copy1dArray(b, b0)
-        ' n comes from the rebased copy, so it is the element count of b whatever b's lower bound.
+        ' a and b are already 1-based, so plain copies keep their indices and n is the unknown count.
+        a0 = a.Clone()
+        b0 = b.Clone()
         n = UBound(b0)
         If UBound(a0, 1) <> UBound(a0, 2) Or (UBound(a0, 1) <> n) Then
             MsgBox("Not square matrix is found, cannot continue")
@@ -226,9 +226,9 @@ Module ralmefenLUDecompostion
 
         Call LuDcmp(a0, n, Indx, d)
 
-        Call Copy2dArray(a0, a_lud)
+        a_lud = a0.Clone()
 
-        Call Copy1dArrayInt(Indx, a11)
+        a11 = Indx
 
         ' b is solved in place, then refined in place by Mprove.
         Call LuBksb(a0, n, a11, b)

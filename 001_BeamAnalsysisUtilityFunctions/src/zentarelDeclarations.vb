@@ -71,8 +71,9 @@ Module zentarelDeclarations
 
     ''' <summary>
     ''' Zeroes every count and shrinks the result arrays to one element so results of a prior run do
-    ''' not carry over. Load and property arrays keep their contents; only their counts are zeroed,
-    ''' and Zentarel_PerformAnalysis redims each one before filling it.
+    ''' not carry over. Point and moment loads are emptied too, since BW_Reactions reads them whatever
+    ''' their counts; the other load and property arrays keep their contents, only their counts are
+    ''' zeroed, and Zentarel_PerformAnalysis redims each one before filling it.
     ''' </summary>
     Sub Variable_Reset()
         pLn = 0 : uLn = 0 : tLn = 0 : mLn = 0
@@ -108,6 +109,7 @@ Module zentarelDeclarations
         ' Dis keeps two elements, indices 0 and 1.
         ReDim Dis(1)
         ReDim nElp(0)
+        ReDim pLoad(0), pDis(0), mLoad(0), mDis(0)
         ReDim vfD(0)
         ReDim rFd(0)
     End Sub

@@ -409,8 +409,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Dim a1, b1, c1, d1 As Long
     ' Element q spans equations 2q-1 to 2q+2 across its two nodes.
     a1 = 2 * q - 1 : b1 = 2 * q : c1 = 2 * (q + 1) - 1 : d1 = 2 * (q + 1)
-    ' The start moment is stored with its sign flipped, the end moment as given.
-    f_App(1, q) = a : f_App(2, q) = (-b) : f_App(3, q) = c : f_App(4, q) = (d)
+    ' The start moment is stored as given, the end moment with its sign flipped (+wL^2/12, -wL^2/12).
+    f_App(1, q) = a : f_App(2, q) = (b) : f_App(3, q) = c : f_App(4, q) = (-d)
     mod_f(a1) = mod_f(a1) + f_App(1, q)
     mod_f(b1) = mod_f(b1) + f_App(2, q)
     mod_f(c1) = mod_f(c1) + f_App(3, q)
