@@ -76,7 +76,9 @@ namespace PdfFileType {
                 using (XGraphics xGr = XGraphics.FromPdfPage(page)) {
                     // The doubled bitmap is squeezed into the page rectangle, which gives the
                     // image a higher density than the page-model units.
-                    xGr.DrawImage(XImage.FromGdiPlusImage(bmp), new RectangleF(0, 0, (float)page.Width, (float)page.Height));
+                    var png = new MemoryStream();
+                    bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+                    xGr.DrawImage(XImage.FromStream(png), new XRect(0, 0, page.Width.Point, page.Height.Point));
                 }
             }
             EndExport(this, args);
