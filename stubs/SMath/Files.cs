@@ -17,13 +17,11 @@ namespace SMath.Manager
 
     public class FileType
     {
-        public string Description { get; }
         public string[] Extensions { get; }
         public FileBehavior Behavior { get; }
 
         public FileType(string description, string[] extensions, FileBehavior behavior)
         {
-            Description = description;
             Extensions = extensions;
             Behavior = behavior;
         }
@@ -80,19 +78,13 @@ namespace SMath.Controls
 
     public class ExportContext
     {
-        public SessionProfile SessionProfile { get; }
-        public string FileName { get; }
         public RegionsEnumerator Regions { get; }
         public PageModel PageModel { get; }
-        public PagesOptions PagesOptions { get; }
 
         public ExportContext(SessionProfile sessionProfile, string fileName, int firstPage, RegionsEnumerator regions, PageModel pageModel, PagesOptions pagesOptions)
         {
-            SessionProfile = sessionProfile;
-            FileName = fileName;
             Regions = regions;
             PageModel = pageModel;
-            PagesOptions = pagesOptions;
         }
     }
 

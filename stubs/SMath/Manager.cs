@@ -2,8 +2,6 @@
 // profiles and the plug-in interfaces. Written from the plug-ins' calls; the host itself is not here.
 using System;
 using System.Collections.Generic;
-using System.Globalization;
-using System.Text;
 
 namespace SMath.Manager
 {
@@ -24,29 +22,20 @@ namespace SMath.Manager
             Type = type;
             ArgsCount = argsCount;
         }
-
-        public override string ToString() => Text;
     }
 
     public class ArgumentInfo
     {
-        public ArgumentSections Section { get; }
-        public ArgumentInfo(ArgumentSections section) { Section = section; }
+        public ArgumentInfo(ArgumentSections section) { }
     }
 
     public class TermInfo
     {
         public string Text { get; }
-        public TermType Type { get; }
-        public string Info { get; }
-        public ArgumentInfo[] Arguments { get; }
 
         public TermInfo(string text, TermType type, string info, FunctionSections section, bool canBeCalled, params ArgumentInfo[] arguments)
         {
             Text = text;
-            Type = type;
-            Info = info;
-            Arguments = arguments;
         }
     }
 
@@ -89,24 +78,17 @@ namespace SMath.Manager
                 pos++;
             }
 
-            public void Sum(List<Term> output)
-            {
-                Product(output);
-                for (char c = Peek(); c == '+' || c == '-'; c = Peek())
-                {
-                    pos++;
-                    Product(output);
-                    output.Add(new Term(c.ToString(), TermType.Operator, 2));
-                }
-            }
+            public void Sum(List<Term> output) => Operations(output, "+-", Product);
+            void Product(List<Term> output) => Operations(output, "*/", Unary);
 
-            void Product(List<Term> output)
+            /// <summary>Operands joined left to right by any of the operators.</summary>
+            void Operations(List<Term> output, string operators, Action<List<Term>> operand)
             {
-                Unary(output);
-                for (char c = Peek(); c == '*' || c == '/'; c = Peek())
+                operand(output);
+                for (char c = Peek(); operators.IndexOf(c) >= 0; c = Peek())
                 {
                     pos++;
-                    Unary(output);
+                    operand(output);
                     output.Add(new Term(c.ToString(), TermType.Operator, 2));
                 }
             }

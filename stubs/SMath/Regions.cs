@@ -20,7 +20,7 @@ namespace SMath.Drawing
 namespace SMath.Controls
 {
     public delegate void RegionChangedHandler(object sender);
-    public enum ElementPosition { Top, Bottom }
+    public enum ElementPosition { Bottom }
 
     public class MouseEventOptions { }
     public class FileParsingContext { }
