@@ -46,7 +46,7 @@ namespace SMath.Controls
         public Rectangle InnerBounds => new Rectangle(Point.Empty, Size);
 
         /// <summary>The recorded undo steps, oldest first.</summary>
-        public List<HistoryStepBase> History { get; } = new List<HistoryStepBase>();
+        readonly List<HistoryStepBase> history = new List<HistoryStepBase>();
         bool undoing;
 
         public event RegionChangedHandler Changed;
@@ -73,17 +73,17 @@ namespace SMath.Controls
         {
             if (undoing) return;
             HistoryStepBase step = GetHistoryStep();
-            if (History.Count == 0 || !History[History.Count - 1].Equals(step)) History.Add(step);
+            if (history.Count == 0 || !history[history.Count - 1].Equals(step)) history.Add(step);
             Changed?.Invoke(this);
         }
 
         /// <summary>The host's undo: drops the last step and applies the one before it.</summary>
         public bool Undo()
         {
-            if (History.Count < 2) return false;
-            History.RemoveAt(History.Count - 1);
+            if (history.Count < 2) return false;
+            history.RemoveAt(history.Count - 1);
             undoing = true;
-            try { History[History.Count - 1].Apply(this); }
+            try { history[history.Count - 1].Apply(this); }
             finally { undoing = false; }
             return true;
         }
