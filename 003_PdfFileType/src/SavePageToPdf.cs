@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Text;
 using SMath.Manager;
 using SMath.Controls;
@@ -42,9 +43,9 @@ namespace PdfFileType {
                 converter.Convert(pdfFilePath, imageFilePath);
 
                 int y = 0;
-                // Pictures are stacked in the order GetFiles returns them, which is not guaranteed
-                // to be page order.
-                foreach (var filePath in Directory.GetFiles(tempDir, "*.jpg")) {
+                // The page images are named image1.jpg, image2.jpg, ... after the page number, so
+                // pictures are stacked in that number's order (image2 before image10).
+                foreach (var filePath in Directory.GetFiles(tempDir, "*.jpg").OrderBy(f => int.Parse(Path.GetFileNameWithoutExtension(f).Substring("image".Length)))) {
                     PictureRegion pictureRegion = new PictureRegion(context.SessionProfile);
                     using(var fs = new FileStream(filePath, FileMode.Open, FileAccess.Read))
                         pictureRegion.LoadImageFromStream(fs);

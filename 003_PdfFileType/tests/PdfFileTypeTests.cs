@@ -63,12 +63,13 @@ public class PdfFileTypeTests
     {
         var context = new FileContext { FileName = TempFile(".pdf") };
         context.PageModel.Active = active;
+        // Twelve pages told apart by height: page i is 360 + 36 i points, 1000 + 100 i pixels at 200 dpi.
         var document = new PdfDocument();
-        for (int i = 0; i < 2; i++)
+        for (int i = 0; i < 12; i++)
         {
             PdfPage page = document.AddPage();
             page.Width = PdfSharp.Drawing.XUnit.FromPoint(300);
-            page.Height = PdfSharp.Drawing.XUnit.FromPoint(400);
+            page.Height = PdfSharp.Drawing.XUnit.FromPoint(360 + 36 * i);
         }
         document.Save(context.FileName);
         var regions = new List<RegionBase>();
@@ -79,13 +80,17 @@ public class PdfFileTypeTests
     }
 
     [Fact]
-    public void OpensEachPageAsAPictureBelowTheLast()
+    public void OpensEachPageAsAPictureBelowTheLastInPageOrder()
     {
         List<RegionBase> regions = Open(false);
-        Assert.Equal(2, regions.Count);
-        Assert.All(regions, r => Assert.Equal(new Size(833, 1111), r.Size));
-        Assert.Equal(new Point(0, 0), regions[0].Location);
-        Assert.Equal(new Point(0, 1111), regions[1].Location);
+        Assert.Equal(12, regions.Count);
+        int y = 0;
+        for (int i = 0; i < 12; i++)
+        {
+            Assert.Equal(new Size(833, 1000 + 100 * i), regions[i].Size);
+            Assert.Equal(new Point(0, y), regions[i].Location);
+            y += regions[i].Size.Height;
+        }
     }
 
     [Fact]
@@ -93,8 +98,8 @@ public class PdfFileTypeTests
     {
         List<RegionBase> regions = Open(true);
         int printable = 794 - 48 - 48;
-        Assert.Equal(new Point(0, (int)(printable * 1111.0 / 833)), regions[1].Location);
-        Assert.Equal(new Size(833, 1111), regions[1].Size);
+        Assert.Equal(new Point(0, (int)(printable * 1000.0 / 833)), regions[1].Location);
+        Assert.Equal(new Size(833, 1100), regions[1].Size);
     }
 
     [Fact]
