@@ -76,10 +76,14 @@ namespace PdfFileType {
                 using (XGraphics xGr = XGraphics.FromPdfPage(page)) {
                     // The doubled bitmap is squeezed into the page rectangle, which gives the
                     // image a higher density than the page-model units.
-                    var png = new MemoryStream();
-                    bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png);
-                    xGr.DrawImage(XImage.FromStream(png), new XRect(0, 0, page.Width.Point, page.Height.Point));
+                    using (var png = new MemoryStream()) {
+                        bmp.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+                        using (XImage image = XImage.FromStream(png))
+                            xGr.DrawImage(image, new XRect(0, 0, page.Width.Point, page.Height.Point));
+                    }
                 }
+                // Each page's bitmap is released before the next one is drawn.
+                bmp.Dispose();
             }
             EndExport(this, args);
         }

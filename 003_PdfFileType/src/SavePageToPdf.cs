@@ -36,46 +36,48 @@ namespace PdfFileType {
                 Directory.CreateDirectory(tempDir);
                 // The converter reads a copy inside the temporary folder, and all page images are
                 // written next to it.
-                File.Copy(context.FileName, pdfFilePath);
-                // When OutputToMultipleFile is set, the converter writes several JPEG files into
-                // the temporary folder, and each one found below becomes a picture region.
-                PdfToImage.PDFConvert converter = new PdfToImage.PDFConvert() { OutputFormat = "jpeg", OutputToMultipleFile = true, JPEGQuality=100, ResolutionX = 200, ResolutionY=200, FirstPageToConvert=-1, LastPageToConvert=-1};
-                converter.Convert(pdfFilePath, imageFilePath);
+                // The temporary folder is removed whether the conversion succeeds or fails.
+                try {
+                    File.Copy(context.FileName, pdfFilePath);
+                    // When OutputToMultipleFile is set, the converter writes several JPEG files into
+                    // the temporary folder, and each one found below becomes a picture region.
+                    PdfToImage.PDFConvert converter = new PdfToImage.PDFConvert() { OutputFormat = "jpeg", OutputToMultipleFile = true, JPEGQuality=100, ResolutionX = 200, ResolutionY=200, FirstPageToConvert=-1, LastPageToConvert=-1};
+                    converter.Convert(pdfFilePath, imageFilePath);
 
-                int y = 0;
-                // The page images are named image1.jpg, image2.jpg, ... after the page number, so
-                // pictures are stacked in that number's order (image2 before image10).
-                foreach (var filePath in Directory.GetFiles(tempDir, "*.jpg").OrderBy(f => int.Parse(Path.GetFileNameWithoutExtension(f).Substring("image".Length)))) {
-                    PictureRegion pictureRegion = new PictureRegion(context.SessionProfile);
-                    using(var fs = new FileStream(filePath, FileMode.Open, FileAccess.Read))
-                        pictureRegion.LoadImageFromStream(fs);
-                    pictureRegion.PrePainter();
-                    pictureRegion.Location = new Point(0, y);
-                    regions.Add(pictureRegion);
+                    int y = 0;
+                    // The page images are named image1.jpg, image2.jpg, ... after the page number, so
+                    // pictures are stacked in that number's order (image2 before image10).
+                    foreach (var filePath in Directory.GetFiles(tempDir, "*.jpg").OrderBy(f => int.Parse(Path.GetFileNameWithoutExtension(f).Substring("image".Length)))) {
+                        PictureRegion pictureRegion = new PictureRegion(context.SessionProfile);
+                        using(var fs = new FileStream(filePath, FileMode.Open, FileAccess.Read))
+                            pictureRegion.LoadImageFromStream(fs);
+                        pictureRegion.PrePainter();
+                        pictureRegion.Location = new Point(0, y);
+                        regions.Add(pictureRegion);
 
-                    Size sz = pictureRegion.Size;
+                        Size sz = pictureRegion.Size;
 
-                    // On host versions up to 0.97.5575 the page model is forced active, so images
-                    // are always fitted to the page width.
-                    if (GlobalProfile.Info.Version <= new Version(0, 97, 5575)) {
-                        context.PageModel.Active = true;
-                    }
-                    if (context.PageModel.Active) {
-                        double ratio = ((double)pictureRegion.Size.Height) / ((double)pictureRegion.Size.Width);
-                        int width = context.PageModel.Size.Width - context.PageModel.Margins.Left - context.PageModel.Margins.Right;
-                        // Only the vertical offset is scaled. An image wider than the printable
-                        // width advances y by its scaled height, for example 1700x2200 into 600
-                        // gives 776, while the region's own Size is left unchanged.
-                        if (sz.Width > width) {
-                            sz = new Size(width, (int)(width * ratio));
+                        // On host versions up to 0.97.5575 the page model is forced active, so images
+                        // are always fitted to the page width.
+                        if (GlobalProfile.Info.Version <= new Version(0, 97, 5575)) {
+                            context.PageModel.Active = true;
                         }
-                    }
+                        if (context.PageModel.Active) {
+                            double ratio = ((double)pictureRegion.Size.Height) / ((double)pictureRegion.Size.Width);
+                            int width = context.PageModel.Size.Width - context.PageModel.Margins.Left - context.PageModel.Margins.Right;
+                            // Only the vertical offset is scaled. An image wider than the printable
+                            // width advances y by its scaled height, for example 1700x2200 into 600
+                            // gives 776, while the region's own Size is left unchanged.
+                            if (sz.Width > width) {
+                                sz = new Size(width, (int)(width * ratio));
+                            }
+                        }
 
-                    y += sz.Height;
+                        y += sz.Height;
+                    }
+                } finally {
+                    Directory.Delete(tempDir, true);
                 }
-                // The temporary folder is removed only on success. If an exception occurs earlier,
-                // the folder is left behind.
-                Directory.Delete(tempDir, true);
                 return true;
             }
             return false;
