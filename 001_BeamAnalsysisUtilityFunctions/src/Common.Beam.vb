@@ -110,14 +110,15 @@ Module CombinMatrixModule
         DataCount = 0
         For i = 0 To GlobalArgsCount - 1
             If ArgObject(i).DataType = DType.SYS Then
-                CellCountVert = StrRow(ArgObject(i).Data)
-                CellCountHz = StrCol(ArgObject(i).Data)
-
                 Data = ArgObject(i).Data
 
                 If ArgObject(i).NeedCorrection Then
                     ApplyCorrection(Data, ArgObject(i).YCorrection, context)
                 End If
+
+                ' The counts are read after the correction, which drops one matrix from the system.
+                CellCountVert = StrRow(Data)
+                CellCountHz = StrCol(Data)
 
                 Dim CellCountLen As Integer = CellCountVert.ToString.Length + CellCountHz.ToString.Length + 3
                 AddN = Data.Replace("sys(", "")

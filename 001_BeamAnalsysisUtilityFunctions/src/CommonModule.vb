@@ -94,7 +94,8 @@ Module CommonModule
                 ' Divides by 0.0254^4 to turn m^4 into in^4; 1 m^4 gives about 2,402,510 in^4.
                 ExtractIn4 = ty.obj.ToDouble() / (0.0254 ^ 4)
             ElseIf (IsUnitFt4) Then
-                ExtractIn4 = ty.obj.ToDouble()
+                ' 1 ft^4 is 12^4 = 20736 in^4.
+                ExtractIn4 = ty.obj.ToDouble() * 20736
             ElseIf (GetMeasureSystem(context) = "METRIC") Then
                 ExtractIn4 = ty.obj.ToDouble() / (0.0254 ^ 4)
             Else

@@ -102,10 +102,12 @@ fault:
 
         ' CInt rounds to nearest, so a remainder close to a whole inch can give x3 = Prec. That
         ' case is carried into the whole inches and the fraction is cleared. Example: 0.99 in at
-        ' Prec 16 gives x3 = 16, so one inch is added and x3 becomes 0.
+        ' Prec 16 gives x3 = 16, so one inch is added and x3 becomes 0. Twelve inches carry on
+        ' into the feet.
         If x3 = Prec Then
             xInch = xInch + 1
             x3 = 0
+            If xInch = 12 Then Intg += 1 : xInch = 0
             ' For a positive Prec, gcd(0, Prec) returns Prec, so Dv stays non-zero for the later
             ' x3 / Dv and Prec / Dv divisions.
             Dv = gcd(x3, Prec)
@@ -466,13 +468,13 @@ fault:
 
     End Function
 
-    Private Sub Numeric_Evaluate_Case1(ByVal Typ As Integer, ByVal xStr As String, ByVal x1 As Integer)
+    Private Sub Numeric_Evaluate_Case1(ByRef Typ As Integer, ByVal xStr As String, ByVal x1 As Integer)
 
         If Not IsNumeric(Trim(Mid(xStr, 1, x1 - 1))) Then Typ = 100
 
     End Sub
 
-    Private Sub Numeric_Evaluate_Case4(ByVal Typ As Integer, ByVal xStr As String)
+    Private Sub Numeric_Evaluate_Case4(ByRef Typ As Integer, ByVal xStr As String)
         Dim xLen As Integer, Xsign As Integer
         Dim xS As String
 
@@ -705,8 +707,9 @@ fault:
         End If
 
         ' These are the digits after the decimal point. "16.00" gives "00", which spells as
-        ' nothing, so whole values get no "Point" part.
-        StEnd = Right(StX1, Len(StX1) - InStr(1, StX1, "."))
+        ' nothing, so whole values get no "Point" part. Format writes the current culture's
+        ' decimal symbol, so that is the one searched for.
+        StEnd = Right(StX1, Len(StX1) - InStr(1, StX1, Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator))
 
         StEnd1 = If(Val(StX2) > 1, "s", "")
         StEnd2 = If(Val(StEnd) > 1, "s", "")

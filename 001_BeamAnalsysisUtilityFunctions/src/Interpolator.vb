@@ -85,9 +85,9 @@ Friend Module Interpolator
         Dim Upper2 As Integer = Upper - 1
         Dim Match As MatchData = FindMatch(context, DataRange, MatchVal, StartIndex, nPrec)
         If Match.MatchFound = True Then
-            ' The matched point must not be the last one, since the point after it is read.
+            ' The point after the match is read too; a match on the last point reads that point twice.
             Dim PeakPointInex As Integer = Match.MatchIndex
-            Dim EndPointIndex As Integer = Match.MatchIndex + 2
+            Dim EndPointIndex As Integer = System.Math.Min(Match.MatchIndex + 2, Upper2)
             DM1 = EDouble(DataRange(PeakPointInex + 1), context)
             DM2 = EDouble(DataRange(EndPointIndex + 1), context)
             If System.Math.Abs(DM1) > System.Math.Abs(DM2) Then
@@ -125,12 +125,13 @@ Friend Module Interpolator
     End Function
     ''' <summary>
     ''' Rounds both values to nPrec decimals, then compares them with a tolerance one digit finer.
-    ''' With a "." decimal symbol and nPrec 3, Factor is 0.0001 and the format is "0.000". So 1.2344
+    ''' The numbers are written and read in the invariant culture, so the decimal symbol is "."
+    ''' whatever the profile's. With nPrec 3, Factor is 0.0001 and the format is "0.000". So 1.2344
     ''' and 1.2341 both become 1.234 and match, while 1.2344 and 1.2346 (1.234 vs 1.235) do not.
     ''' </summary>
     Public Function RealEqual(ByVal Value1 As Double, ByVal Value2 As Double, Optional ByVal nPrec As Integer = 3) As Boolean 'to account for REAL number calculations errors
         Dim nxx As String = CString(nPrec, "0")
-        Dim DecSym As String = SMath.Manager.GlobalProfile.DecimalSymbolStandard.ToString
+        Dim DecSym As String = System.Globalization.CultureInfo.InvariantCulture.NumberFormat.NumberDecimalSeparator
         Dim Factor As Double = Convert.ToDouble("0" + DecSym + nxx + "1", System.Globalization.CultureInfo.InvariantCulture)
         Dim FormatPrecision As String = "0" + DecSym + nxx
         Dim NewValue1 As Double = Convert.ToDouble(Value1.ToString(FormatPrecision, System.Globalization.CultureInfo.InvariantCulture), System.Globalization.CultureInfo.InvariantCulture)

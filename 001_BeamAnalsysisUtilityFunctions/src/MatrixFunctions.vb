@@ -130,11 +130,13 @@ Hell:
         End If
         Exit Function
 Hell:
-        ' Errors other than 5012 and 5014 are not re-raised, so the caller then gets Nothing.
+        ' Every error is raised again for the caller.
         If Err.Number = 5012 Then
             Err.Raise(5012, , "Determinent equals zero, inverse can't be found !")
         ElseIf Err.Number = 5014 Then
             Err.Raise(5014, , "Matrix should be a square matrix !")
+        Else
+            Err.Raise(Err.Number, , Err.Description)
         End If
     End Function
     ''' <summary>

@@ -28,13 +28,14 @@ Friend Module PloatQLoadModule
         For i As Integer = 0 To UBound(QLD.QX)
             ' The largest |Q| draws at maxQ and smaller ones proportionally, but never below
             ' 0.4*maxQ so they stay visible. With maxQ 1 and loads 2 and 0.5, the lengths are 1
-            ' and 0.4 (0.25 raised).
-            Dim qLen As Double = Math.Max(maxQ * (Math.Abs(QLD.QX(i).Q) / QmaxTemp), 0.4 * maxQ)
+            ' and 0.4 (0.25 raised). When every load is zero they all draw at 0.4*maxQ.
+            Dim qLen As Double = Math.Max(maxQ * If(QmaxTemp = 0, 0, Math.Abs(QLD.QX(i).Q) / QmaxTemp), 0.4 * maxQ)
             OutlineMat = GetQOutline(QLD.QX(i).Xstr, QLD.QX(i).Xend, OrigX, qLen, maxQ, QLD.QX(i).Sign)
             Dim NoAr As Integer, Dx As Double, AMat As String : AMat = ""
             ' Arrows are spaced about a third of maxQ apart, rounded down, and the NoAr+1 arrows
-            ' include both ends. A 10-unit span with maxQ 1 gives 30 spacings and 31 arrows.
-            NoAr = CInt(Int((QLD.QX(i).Xend - QLD.QX(i).Xstr) / (0.333 * maxQ)))
+            ' include both ends. A 10-unit span with maxQ 1 gives 30 spacings and 31 arrows; a
+            ' shorter span than one spacing still gets its two end arrows.
+            NoAr = Math.Max(1, CInt(Int((QLD.QX(i).Xend - QLD.QX(i).Xstr) / (0.333 * maxQ))))
             Dx = (QLD.QX(i).Xend - QLD.QX(i).Xstr) / NoAr
             For j As Integer = 0 To NoAr
                 If AMat = "" Then
@@ -182,10 +183,11 @@ Friend Module PloatQLoadModule
         Next
         Return New QLoadData With {.QX = Points, .ErrMsg = "", .ValidData = True}
 err1:
-        ' Error 5 means a token could not be read as a number. Other error numbers leave the
-        ' default QLoadData, with ValidData False and ErrMsg Nothing.
+        ' Error 5 means a token could not be read as a number. Other errors report their own text.
         If Err.Number = 5 Then
             Return New QLoadData With {.QX = Points, .ErrMsg = " │Load Data Matrix:  Invalid Non-NUMERIC input detected!", .ValidData = False}
+        Else
+            Return New QLoadData With {.QX = Points, .ErrMsg = " │Load Data Matrix:  " + Err.Description, .ValidData = False}
         End If
     End Function
     ''' <summary>

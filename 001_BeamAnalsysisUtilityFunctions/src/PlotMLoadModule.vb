@@ -316,6 +316,11 @@ ErrorHandler:
             GetMLoadData.MX = MPX
             GetMLoadData.ErrMsg = " │Load Data Matrix:  Invalid Non-NUMERIC input detected!"
             GetMLoadData.ValidData = False
+        Else
+            ' Any other error reports its own text.
+            GetMLoadData.MX = MPX
+            GetMLoadData.ErrMsg = " │Load Data Matrix:  " & Err.Description
+            GetMLoadData.ValidData = False
         End If
 
         '

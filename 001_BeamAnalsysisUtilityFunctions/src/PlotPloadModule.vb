@@ -267,6 +267,11 @@ ErrorHandler:
             GetPLoadData.PX = PX
             GetPLoadData.ErrMsg = " │Load Data Matrix:  Invalid Non-NUMERIC input detected!"
             GetPLoadData.ValidData = False
+        Else
+            ' Any other error reports its own text.
+            GetPLoadData.PX = PX
+            GetPLoadData.ErrMsg = " │Load Data Matrix:  " & Err.Description
+            GetPLoadData.ValidData = False
         End If
 
         '

@@ -401,11 +401,14 @@ Module PlotSupportModule
         Exit Function
 
 err001:
-        ' Only error 5 gets a message. Any other runtime error returns the structure at its
-        ' defaults: ValidData False, with SX and ErrMsg Nothing.
+        ' Error 5 gets its own message. Any other runtime error reports its own text.
         If Err.Number = 5 Then
             GetSupportData.SX = AxNewArray
             GetSupportData.ErrMsg = " │Support Data Matrix:  Invalid input detected!"
+            GetSupportData.ValidData = False
+        Else
+            GetSupportData.SX = AxNewArray
+            GetSupportData.ErrMsg = " │Support Data Matrix:  " & Err.Description
             GetSupportData.ValidData = False
         End If
 

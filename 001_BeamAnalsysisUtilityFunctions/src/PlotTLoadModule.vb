@@ -28,13 +28,13 @@ Module PlotTLoadModule
         Dim LRE As Integer
         Dim DataSep As String = DataSeparator()
         For i As Integer = 0 To UBound(QXDatum.QX)
-            ' LRE compares signed intensities: 0 when the start is greater, 2 when the end is
+            ' LRE compares the intensities' sizes: 0 when the start is greater, 2 when the end is
             ' greater, 1 when they are equal. It only picks which end is drawn 1.5 times taller in
             ' the outline and the arrow taper, so the drawn heights never follow the actual ratio
             ' of the two values.
-            If QXDatum.QX(i).Qstr > QXDatum.QX(i).Qend Then
+            If Math.Abs(QXDatum.QX(i).Qstr) > Math.Abs(QXDatum.QX(i).Qend) Then
                 LRE = 0
-            ElseIf QXDatum.QX(i).Qstr < QXDatum.QX(i).Qend Then
+            ElseIf Math.Abs(QXDatum.QX(i).Qstr) < Math.Abs(QXDatum.QX(i).Qend) Then
                 LRE = 2
             Else
                 LRE = 1
@@ -46,8 +46,8 @@ Module PlotTLoadModule
             Dim Interval As Double = (QXDatum.QX(i).Xend - QXDatum.QX(i).Xstr)
             ' Arrows are spaced about a third of Scale apart. Marks is the number of gaps, so
             ' Marks + 1 arrows are drawn, including both ends. Example: Interval 10 with Scale 1
-            ' gives Int(30.03) = 30 gaps of 0.333 and 31 arrows.
-            Dim Marks As Integer = CInt(Int(Interval / (0.333 * Scale)))
+            ' gives Int(30.03) = 30 gaps of 0.333 and 31 arrows; a shorter interval still gets one gap.
+            Dim Marks As Integer = Math.Max(1, CInt(Int(Interval / (0.333 * Scale))))
             Dim IntervalX = Interval / Marks
             For j As Integer = 0 To Marks
                 Select Case LRE
@@ -276,11 +276,14 @@ Module PlotTLoadModule
         GetTLoadData.ValidData = True
         Exit Function
 Oops:
-        ' Error 5 is the VB runtime invalid-argument code. Any other error leaves the default
-        ' result: ValidData False, with QX and ErrMsg Nothing.
+        ' Error 5 is the VB runtime invalid-argument code. Any other error reports its own text.
         If Err.Number = 5 Then
             GetTLoadData.QX = QXLoc
             GetTLoadData.ErrMsg = " │Load Data Matrix:  Invalid Non-NUMERIC input detected!"
+            GetTLoadData.ValidData = False
+        Else
+            GetTLoadData.QX = QXLoc
+            GetTLoadData.ErrMsg = " │Load Data Matrix:  " & Err.Description
             GetTLoadData.ValidData = False
         End If
     End Function

@@ -135,10 +135,11 @@ Module PostAnalysisPlots
                 VertLoc1 = "mat(" & VertLoc1 & DataSep & p.ToString & DataSep & "5)"
             Case 4 'Deflection
                 p = 0
-                ' This loop steps over x indices, so the y value is at i + 1.
+                ' This loop steps over x indices, so the y value is at i + 1 and the last x is at
+                ' Span - 1.
                 For i = 0 To Span Step 2
                     Label1 = ""
-                    If i = 0 Or i = Span Then
+                    If i = 0 Or i = Span - 1 Then
                         If Convert.ToDouble(FullArray(i + 1), System.Globalization.CultureInfo.InvariantCulture) <> 0 Then
                             Label1 = DeflxnLabel(EDouble(FullArray(i), context),
                                                  EDouble(FullArray(i + 1), context))

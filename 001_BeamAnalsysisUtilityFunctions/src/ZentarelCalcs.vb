@@ -269,11 +269,11 @@ LErr:
 
                     For a As Integer = 1 To 20
 
-                        ' A later match overwrites an earlier one, so only the last load found at
-                        ' a node counts.
-                        If Abs(mod_X(Node) - pDis(a)) <= 0.001 Then pDisV = pLoad(a)
+                        ' Every load found at a node is added; slots past the loads read as
+                        ' errors and are skipped.
+                        If Abs(mod_X(Node) - pDis(a)) <= 0.001 Then pDisV += pLoad(a)
 
-                        If Abs(mod_X(Node) - mDis(a)) <= 0.001 Then mDisV = mLoad(a)
+                        If Abs(mod_X(Node) - mDis(a)) <= 0.001 Then mDisV += mLoad(a)
 
                     Next a
 

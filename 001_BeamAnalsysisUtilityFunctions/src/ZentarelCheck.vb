@@ -165,6 +165,7 @@ LErr:
         Dim SumSups As Integer
         Dim cnt As Integer
         Dim TotDisPos As Double
+        Dim AllAtFirst As Boolean = True
 
         SumSups = sSn + sPn
         If SumSups = 0 Then
@@ -183,6 +184,7 @@ LErr:
 
             For cnt = 1 To sPn
                 TotDisPos += sDis(cnt)
+                If sDis(cnt) <> sDis(1) Then AllAtFirst = False
             Next cnt
 
             ' All rigid supports sit at zero.
@@ -191,10 +193,9 @@ LErr:
                 ChkSupports = False
 
             ElseIf sDis(1) > 0 Then
-                ' This rejects the input when the mean support position equals the first support's
-                ' position, e.g. 2,2,2 gives 6/2=3. If the first support is at zero, this test is
-                ' skipped.
-                If (TotDisPos / sDis(1) = sPn) Then
+                ' This rejects the input when every support sits at the first support's position,
+                ' e.g. 2,2,2. If the first support is at zero, this test is skipped.
+                If AllAtFirst Then
 
                     ChkSupports = False
                 End If

@@ -112,7 +112,7 @@ Public Class clsSpanLoad_D
                     Case Is <= Me.La
                         S = RL
                     Case Is >= Me.Lb
-                        S = Me.RL + (Me.Wa + Me.Wb) * (Me.Lb - Me.La) / 2
+                        S = Me.RL + Me.p
                     Case Else
                         ' Within the load, shear adds Wa*s + wRate*s^2/2 with s = x - La. Example:
                         ' Wa 2, wRate 1 and s 2 give RL + 6.
@@ -133,8 +133,10 @@ Public Class clsSpanLoad_D
                     Case Is <= Me.La
                         M = Me.ML + Me.RL * x
                     Case Is >= Me.Lb
-                        ' Beyond Lb the load acts as its resultant p at the centroid Lp.
-                        M = Me.ML + Me.RL * x + Me.p * (x - Me.Lp)
+                        ' Beyond Lb the load acts as its resultant p at the centroid Lp. p*Lp is
+                        ' written as p*La + (Lb-La)^2*(Wa+2Wb)/6, which holds when p is 0 too; an
+                        ' empty load (Lb <= La) adds nothing.
+                        M = Me.ML + Me.RL * x + Me.p * (x - Me.La) - If(Me.Lb > Me.La, (Me.Lb - Me.La) ^ 2 * (Me.Wa + 2 * Me.Wb) / 6, 0)
                     Case Else
                         M = Me.ML + Me.RL * x + Me.Wa * (x - Me.La) ^ 2 / 2 + Me.wRate * (x - Me.La) ^ 3 / 6
                 End Select

@@ -717,6 +717,8 @@ Module ralmefenDataProcessing
 
 XXX:
         MsgBox("Large displacements caused by Structural Instability are found. " & vbCr & "Cannot continue analysis. Check input data.", vbExclamation, "Warning:")
+        ' The analysis stops here: the error goes on to the caller instead of zero displacements.
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
     ''' <summary>
     ''' Each span gets NumPoints segments. The points 1e-6 either side of pier and load positions

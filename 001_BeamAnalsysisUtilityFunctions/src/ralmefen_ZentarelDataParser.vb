@@ -402,7 +402,7 @@ Module ralmefen_ZentarelDataParser
         iCols = MCol(SupportMtx, context)
         ReDim vOutput(iCols - 1)         'locating outputs memory
 
-        ' Any runtime error from here on jumps to ErrExit, and the function then returns Nothing.
+        ' Any runtime error from here on jumps to ErrExit, which raises it again for the caller.
         On Error GoTo ErrExit
 
         ' A matrix without exactly two rows returns iCols entries with default type and location
@@ -438,7 +438,7 @@ Module ralmefen_ZentarelDataParser
         Return vOutput
 
 ErrExit:
-
+        Err.Raise(Err.Number, , Err.Description)
     End Function
 
     ''' <summary>

@@ -38,9 +38,9 @@ Module zentarelEqParse
         For i = 1 To Len(expr)
             ch = Mid$(expr, i, 1)
 
-            ' test stays True after an operator, a bracket, or spaces that follow these. A + or -
-            ' met while it is True is unary and is never chosen as the split point, so "3*-2"
-            ' splits at "*" and "-2" becomes a negation.
+            ' test stays True after an operator, an opening bracket, or spaces that follow these. A
+            ' + or - met while it is True is unary and is never chosen as the split point, so
+            ' "3*-2" splits at "*" and "-2" becomes a negation. After a closing bracket it is binary.
             cmhp = False 'Current might have precedence over last op.
             If ch = " " Then
                 cmhp = test
@@ -49,7 +49,7 @@ Module zentarelEqParse
                 cmhp = True
             ElseIf ch = ")" Then
                 cntr = cntr - 1
-                cmhp = True
+                cmhp = False
                 If cntr < 0 Then
                     Err.Raise(vbObjectError + 1001, "EvaluateExpr", _
                         "Too many )s in '" & expr & "'")
@@ -85,7 +85,8 @@ Module zentarelEqParse
                                 last_op_i = i
                             End If
                         Case "+", "-"
-                            If (test = False And last_op_prec >= 4) Then
+                            ' The sign of an exponent, as in 2.9E+7, is part of the number.
+                            If (test = False And last_op_prec >= 4) And Not (i > 2 AndAlso UCase$(Mid$(expr, i - 1, 1)) = "E" AndAlso IsNumeric(Mid$(expr, i - 2, 1))) Then
                                 last_op_prec = 4
                                 last_op_i = i
                             End If
@@ -99,8 +100,9 @@ Module zentarelEqParse
         If cntr <> 0 Then Err.Raise(vbObjectError + 1002, "EvaluateExpr", _
             "Missing ) in '" & expr & "'")
 
-        ' If last_op_prec = 11, there is no operator.
-        If last_op_prec < 11 Then
+        ' If last_op_prec = 11, there is no operator. A leading minus binds looser than a power, so
+        ' "-x^2" is left to the negation below and gives -(x^2).
+        If last_op_prec < 11 And Not (last_op_prec = 9 And Left$(expr, 1) = "-") Then
             ' There's an operator that is not in parentheses.
             upper = Left$(expr, last_op_i - 1)
             ' For "2+3*4" the split is at i = 2, so upper is "2" and downer is "3*4".
@@ -188,13 +190,12 @@ Module zentarelEqParse
         On Error GoTo 0
 
         If code_error = 0 Then
-            ' CSng keeps only Single precision, about seven significant digits, before widening
-            ' back to Double. Literal text is parsed with the current culture's number format.
-            EvaluateExpr = CSng(value)
+            ' Literal text is parsed with the current culture's number format.
+            EvaluateExpr = CDbl(value)
         Else
             ' It's not in the table. Assume it's a number.
             On Error Resume Next
-            EvaluateExpr = CSng(expr)
+            EvaluateExpr = CDbl(expr)
             code_error = Err.Number
             On Error GoTo 0
 

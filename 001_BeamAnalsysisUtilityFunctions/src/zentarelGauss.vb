@@ -44,6 +44,9 @@ Module zentarelGauss
 ExchangRows:
             ExRows(gStiff, j, n)
         Next j
+        ' A zero last pivot is singular too. After any such error back substitution is skipped.
+        If Not ZentarelCalcs.AnalysisError And gStiff(n, n) = 0 Then ErrorFunc()
+        If ZentarelCalcs.AnalysisError Then GoTo ExitSub
         BackSub(gStiff, n)
 
         'Save displacements found in the global vector

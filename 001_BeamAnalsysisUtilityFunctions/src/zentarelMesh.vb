@@ -5,7 +5,7 @@ Module zentarelMesh
   ''' <summary>
   ''' Ends are swapped if given reversed, so eDisa is never greater than eDisb.
   ''' </summary>
-  Sub EvnData(i As Integer, xeType As Integer, ConstVal As Double, CurveVal As Double, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
+  Sub EvnData(i As Integer, xeType As Integer, ConstVal As Double, CurveVal As String, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
     eType(i) = xeType
     Select Case xeType
       Case 1 'constant load
@@ -21,7 +21,7 @@ Module zentarelMesh
       a = eDisa(i) : eDisa(i) = eDisb(i) : eDisb(i) = a
     End If
   End Sub
-  Sub IvnData(i As Integer, xiType As Integer, ConstVal As Double, CurveVal As Double, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
+  Sub IvnData(i As Integer, xiType As Integer, ConstVal As Double, CurveVal As String, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
     iType(i) = xiType
     Select Case xiType
     Case 1 'constant load
@@ -276,7 +276,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
           ' rotation equation.
           If vSs(i) <> 0 Then oStiff(c, c) = oStiff(c, c) + vSs(i) : mod_nSsn(c) = vSs(i)
           If rSs(i) <> 0 Then oStiff(c + 1, c + 1) = oStiff(c + 1, c + 1) + rSs(i) : mod_nSsn(c + 1) = rSs(i)
-        Else
+        ElseIf i = 1 Then
+          ' Only the first spring clears the other nodes, so later springs keep earlier values.
           mod_nSsn(c) = 0 : mod_nSsn(c + 1) = 0
         End If
       Next j
@@ -359,11 +360,11 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
           M2 = (((2 * wI) + (3 * wJ)) * Math.Pow(L, (2))) / 60
           v1 = (((21 * wI) + (9 * wJ)) * L) / 60
           v2 = (((9 * wI) + (21 * wJ)) * L) / 60
-        Else 'negative load Values
-          M1 = (((3 * wJ) + (2 * wI)) * Math.Pow(L, (2))) / 60
-          M2 = (((2 * wJ) + (3 * wI)) * Math.Pow(L, (2))) / 60
-          v1 = (((21 * wJ) + (9 * wI)) * L) / 60
-          v2 = (((9 * wJ) + (21 * wI)) * L) / 60
+        Else 'decreasing load: wI is still the intensity at node i and wJ at node j
+          M1 = (((3 * wI) + (2 * wJ)) * Math.Pow(L, (2))) / 60
+          M2 = (((2 * wI) + (3 * wJ)) * Math.Pow(L, (2))) / 60
+          v1 = (((21 * wI) + (9 * wJ)) * L) / 60
+          v2 = (((9 * wI) + (21 * wJ)) * L) / 60
 
         End If
         

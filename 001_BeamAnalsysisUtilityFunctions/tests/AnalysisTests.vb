@@ -63,12 +63,31 @@ Public Class AnalysisTests
         Assert.Equal("""Invalid Support Location !!!""", Text(sheet, "SupportReaction(RR,3*'ft)"))
     End Sub
 
+    <Theory>
+    <InlineData("AnalyzeBeamRalmefen(L,Sup,0,0,T,0,29000*'ksi,500*'in^4)")>
+    <InlineData("AnalyzeBeamZentarel(L,Sup,0,0,T,0,Ez,Iz)")>
+    Public Sub AnalysesCarryTrapezoidalLoads(analysis As String)
+        Define(sheet, "T", "mat(0.5*'kip/'ft,1*'kip/'ft,20*'ft,40*'ft,4,1)")
+        Define(sheet, "RT", analysis)
+        Assert.Equal(-0.917, InUnit(sheet, "SupportReaction(RT,0*'ft)", "'kip"), 3)
+        Assert.Equal(8.5, InUnit(sheet, "SupportReaction(RT,20*'ft)", "'kip"), 3)
+        Assert.Equal(7.417, InUnit(sheet, "SupportReaction(RT,40*'ft)", "'kip"), 3)
+    End Sub
+
     <Fact>
-    Public Sub RalmefenCarriesTrapezoidalLoads()
-        Define(sheet, "RT", "AnalyzeBeamRalmefen(L,Sup,0,0,mat(0.5*'kip/'ft,1*'kip/'ft,20*'ft,40*'ft,4,1),0,29000*'ksi,500*'in^4)")
-        Near(-0.917, InUnit(sheet, "SupportReaction(RT,0*'ft)", "'kip"))
-        Near(8.5, InUnit(sheet, "SupportReaction(RT,20*'ft)", "'kip"))
-        Near(7.417, InUnit(sheet, "SupportReaction(RT,40*'ft)", "'kip"))
+    Public Sub RalmefenCarriesLoadsWhoseResultantIsZero()
+        ' 1 kip/ft falling to -1 kip/ft over the first 10 ft: a couple, with no resultant.
+        Define(sheet, "RO", "AnalyzeBeamRalmefen(L,Sup,0,0,mat(1*'kip/'ft,-1*'kip/'ft,0*'ft,10*'ft,4,1),0,29000*'ksi,500*'in^4)")
+        Near(0.995, InUnit(sheet, "SupportReaction(RO,0*'ft)", "'kip"))
+        Near(-1.156, InUnit(sheet, "SupportReaction(RO,20*'ft)", "'kip"))
+        Near(3.229, InUnit(sheet, "SupportMoment(RO,20*'ft)", "'kip*'ft"))
+        Near(-1.745, InUnit(sheet, "GetBendingMoment(RO,15*'ft)", "'kip*'ft"))
+    End Sub
+
+    <Fact>
+    Public Sub ZentarelAddsEveryLoadAtASupportToItsReaction()
+        Define(sheet, "RS", "AnalyzeBeamZentarel(L,Sup,mat(10*'kip,5*'kip,20*'ft,20*'ft,2,2),0,0,W,Ez,Iz)")
+        Near(40, InUnit(sheet, "SupportReaction(RS,20*'ft)", "'kip"))
     End Sub
 
     <Fact>
