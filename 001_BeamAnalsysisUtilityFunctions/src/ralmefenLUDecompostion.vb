@@ -30,7 +30,8 @@ Module ralmefenLUDecompostion
             Next j
             If big = 0 Then
                 MsgBox("Singular matrix in routine LuDcmp")
-                Exit Sub
+                ' The error stops the solve, so no back substitution runs on a half-built decomposition.
+                Err.Raise(5012, "LuDcmp", "Singular matrix in routine LuDcmp")
             End If
             ' Implicit scaling: each pivot candidate is judged relative to its row's largest
             ' entry. A row whose largest magnitude is 250 gets scale 0.004.

@@ -76,7 +76,7 @@ Module zentarelDeclarations
     ''' zeroed, and Zentarel_PerformAnalysis redims each one before filling it.
     ''' </summary>
     Sub Variable_Reset()
-        pLn = 0 : uLn = 0 : tLn = 0 : mLn = 0
+        pLn = 0 : uLn = 0 : tLn = 0 : utLn = 0 : mLn = 0
         mod_nNp = 0
         mod_nEl = 0
         mod_Span = 0.0
