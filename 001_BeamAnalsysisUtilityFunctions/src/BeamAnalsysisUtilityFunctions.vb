@@ -186,7 +186,7 @@ Public Class BeamAnalsysisUtilityFunctions
 
             'for QLoad
         ElseIf root.Text = "ParseQLoad" AndAlso root.ArgsCount = 3 Then
-            Dim parseQLoad As PloatQLoadModule.PlotQLoadResult = PloatQLoadModule.PlotQLoad(args(0), args(1), args(2), context)
+            Dim parseQLoad As PlotQLoadModule.PlotQLoadResult = PlotQLoadModule.PlotQLoad(args(0), args(1), args(2), context)
 
 
             Dim results As New List(Of Term)
@@ -279,7 +279,7 @@ Public Class BeamAnalsysisUtilityFunctions
             ' This is the only branch with no argument count check, because PlotBeam takes any
             ' number of parsed data blocks. The root term is passed along with all args so
             ' CombineMatrix can see how many were given.
-            Dim plotBeam As String = CombinMatrixModule.CombineMatrix(root, args, context)
+            Dim plotBeam As String = CombineMatrixModule.CombineMatrix(root, args, context)
 
             Dim results As New List(Of Term)
 

@@ -10,7 +10,7 @@ Imports SMath.Math.Symbolic
 ''' Merges plot data passed as strings, with DataSeparator between items. A matrix is "mat(values
 ''' row by row, rows, cols)" and a system is "sys(matrices, count, 1)".
 ''' </summary>
-Module CombinMatrixModule
+Module CombineMatrixModule
 
     Structure MatSysData
         ' holds Matrix/System data for the RalmeFen eXtended tool.

@@ -1,4 +1,4 @@
-'Modling units
+'Modelling units
 Option Explicit
 Module zentarelUnits
   Sub DoYmeValues()

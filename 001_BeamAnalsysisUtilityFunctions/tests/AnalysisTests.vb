@@ -107,9 +107,9 @@ Public Class AnalysisTests
     <Fact>
     Public Sub LUCopiesRebaseZeroBasedArraysToIndexOne()
         Dim target(,) As Double = Nothing, vector() As Double = Nothing, order() As Integer = Nothing
-        ralmefenLUDecompostion.Copy2dArray(New Double(,) {{1, 2}, {3, 4}}, target)
-        ralmefenLUDecompostion.Copy1dArray(New Double() {5, 6}, vector)
-        ralmefenLUDecompostion.Copy1dArrayInt(New Integer() {7, 8}, order)
+        ralmefenLUDecomposition.Copy2dArray(New Double(,) {{1, 2}, {3, 4}}, target)
+        ralmefenLUDecomposition.Copy1dArray(New Double() {5, 6}, vector)
+        ralmefenLUDecomposition.Copy1dArrayInt(New Integer() {7, 8}, order)
         Assert.Equal(New Double() {1, 2, 3, 4}, New Double() {target(1, 1), target(1, 2), target(2, 1), target(2, 2)})
         Assert.Equal(New Double() {0, 5, 6}, vector)
         Assert.Equal(New Integer() {0, 7, 8}, order)

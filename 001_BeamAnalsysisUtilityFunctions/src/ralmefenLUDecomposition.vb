@@ -1,13 +1,13 @@
 ''' <summary>
 ''' All routines here use 1-based indexing; element 0 of every array is left unused.
 ''' </summary>
-Module ralmefenLUDecompostion
+Module ralmefenLUDecomposition
 
     Private Const TINY As Double = 1.0E-20
 
     'Given a matrix a(n x n), this routine replaces it by the LU decomposition of a row-wise
     'permutation of itself.
-    'The method is given in Numerical Recipies
+    'The method is given in Numerical Recipes
     Public Sub LuDcmp(ByVal a As Double(,), ByVal n As Integer, ByVal Indx() As Integer, ByVal d As Double)
 
         'Input:  a(1 to n, 1 to n;

@@ -1,7 +1,7 @@
 Imports SMath.Manager
 Imports SMath.Math
 
-Friend Module PloatQLoadModule
+Friend Module PlotQLoadModule
     ''' <summary>
     ''' Builds one SMath sys(...) of plot matrices: an outline-plus-arrows matrix per load, one
     ''' label matrix and a property matrix. PlotScale sets both the drawn length of the largest load
