@@ -143,19 +143,14 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparsePLoad As String
-
             ' On invalid data the module's error message is returned as a text term. The worksheet
             ' then shows the message in place of a result instead of the evaluation failing.
             If (parsePLoad.ValidData) Then
-                parparsePLoad = parsePLoad.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparsePLoad))
+                results.AddRange(TermsConverter.ToTerms(parsePLoad.Result))
 
             Else
-                parparsePLoad = parsePLoad.ErrMsg
                 ' The trailing 0 is the argument count of the new text term.
-                results.Add(New Term(SMathString(parparsePLoad), TermType.Text, 0))
+                results.Add(New Term(SMathString(parsePLoad.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -169,16 +164,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparseMLoad As String
-
             If (parseMLoad.ValidData) Then
-                parparseMLoad = parseMLoad.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparseMLoad))
+                results.AddRange(TermsConverter.ToTerms(parseMLoad.Result))
 
             Else
-                parparseMLoad = parseMLoad.ErrMsg
-                results.Add(New Term(SMathString(parparseMLoad), TermType.Text, 0))
+                results.Add(New Term(SMathString(parseMLoad.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -191,16 +181,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparseQLoad As String
-
             If (parseQLoad.ValidData) Then
-                parparseQLoad = parseQLoad.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparseQLoad))
+                results.AddRange(TermsConverter.ToTerms(parseQLoad.Result))
 
             Else
-                parparseQLoad = parseQLoad.ErrMsg
-                results.Add(New Term(SMathString(parparseQLoad), TermType.Text, 0))
+                results.Add(New Term(SMathString(parseQLoad.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -212,16 +197,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparseTLoad As String
-
             If (parseTLoad.ValidData) Then
-                parparseTLoad = parseTLoad.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparseTLoad))
+                results.AddRange(TermsConverter.ToTerms(parseTLoad.Result))
 
             Else
-                parparseTLoad = parseTLoad.ErrMsg
-                results.Add(New Term(SMathString(parparseTLoad), TermType.Text, 0))
+                results.Add(New Term(SMathString(parseTLoad.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -235,16 +215,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparseSupport As String
-
             If (parseSupport.ValidData) Then
-                parparseSupport = parseSupport.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparseSupport))
+                results.AddRange(TermsConverter.ToTerms(parseSupport.Result))
 
             Else
-                parparseSupport = parseSupport.ErrMsg
-                results.Add(New Term(SMathString(parparseSupport), TermType.Text, 0))
+                results.Add(New Term(SMathString(parseSupport.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -259,16 +234,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parparseBeam As String
-
             If (parseBeam.ValidData) Then
-                parparseBeam = parseBeam.Result
-
-                results.AddRange(TermsConverter.ToTerms(parparseBeam))
+                results.AddRange(TermsConverter.ToTerms(parseBeam.Result))
 
             Else
-                parparseBeam = parseBeam.ErrMsg
-                results.Add(New Term(SMathString(parparseBeam), TermType.Text, 0))
+                results.Add(New Term(SMathString(parseBeam.ErrMsg), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -283,16 +253,13 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parplotBeam As String
-
             ' An empty combined string is returned as a text term holding an empty string rather
             ' than as a matrix.
             If plotBeam <> "" Then
                 results.AddRange(TermsConverter.ToTerms(plotBeam))
 
             Else
-                parplotBeam = plotBeam
-                results.Add(New Term(SMathString(parplotBeam), TermType.Text, 0))
+                results.Add(New Term(SMathString(plotBeam), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -308,14 +275,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parplotBeam As String
-
             If plotBeam <> "" Then
                 results.AddRange(TermsConverter.ToTerms(plotBeam))
 
             Else
-                parplotBeam = plotBeam
-                results.Add(New Term(SMathString(parplotBeam), TermType.Text, 0))
+                results.Add(New Term(SMathString(plotBeam), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -328,14 +292,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parplotBeam As String
-
             If plotBeam <> "" Then
                 results.AddRange(TermsConverter.ToTerms(plotBeam))
 
             Else
-                parplotBeam = plotBeam
-                results.Add(New Term(SMathString(parplotBeam), TermType.Text, 0))
+                results.Add(New Term(SMathString(plotBeam), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -348,14 +309,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             Dim results As New List(Of Term)
 
-            Dim parplotBeam As String
-
             If plotBeam <> "" Then
                 results.AddRange(TermsConverter.ToTerms(plotBeam))
 
             Else
-                parplotBeam = plotBeam
-                results.Add(New Term(SMathString(parplotBeam), TermType.Text, 0))
+                results.Add(New Term(SMathString(plotBeam), TermType.Text, 0))
             End If
 
             result = results.ToArray
@@ -794,11 +752,11 @@ Public Class BeamAnalsysisUtilityFunctions
             ' the analysis returns becomes the result. Both analysis functions take eight
             ' arguments in the same order. Here the last two are matrices, while for
             ' AnalyzeBeamRalmefen they are scalars, as declared in GetTermsHandled.
-            Dim ppldatzentarel As String = ZentarelDataProcessing.Zentarel_PerformAnalysis(context, args(0), args(1), args(2), args(3), args(4), args(5), args(6), args(7))
+            Dim zentarelResult As String = ZentarelDataProcessing.Zentarel_PerformAnalysis(context, args(0), args(1), args(2), args(3), args(4), args(5), args(6), args(7))
 
             Dim results As New List(Of Term)
 
-            results.AddRange(TermsConverter.ToTerms(ppldatzentarel))
+            results.AddRange(TermsConverter.ToTerms(zentarelResult))
 
             result = results.ToArray
             handled = True
@@ -808,11 +766,11 @@ Public Class BeamAnalsysisUtilityFunctions
 
             ' As with the Zentarel branch, the returned text is converted directly with no validity
             ' check. The last two arguments arrive as scalars rather than matrices.
-            Dim ppldatyakpol As String = ralmefenDataProcessing.Ralmefen_PerformAnalysis(context, args(0), args(1), args(2), args(3), args(4), args(5), args(6), args(7))
+            Dim ralmefenResult As String = ralmefenDataProcessing.Ralmefen_PerformAnalysis(context, args(0), args(1), args(2), args(3), args(4), args(5), args(6), args(7))
 
             Dim results As New List(Of Term)
 
-            results.AddRange(TermsConverter.ToTerms(ppldatyakpol))
+            results.AddRange(TermsConverter.ToTerms(ralmefenResult))
 
             result = results.ToArray
             handled = True
@@ -821,15 +779,14 @@ Public Class BeamAnalsysisUtilityFunctions
         ElseIf root.Text = "GetInfo" AndAlso root.ArgsCount = 1 Then
 
 
-            Dim ppldat As String
             ' Evaluates the argument numerically in the current context and returns the text form
             ' of the resulting object as a string result.
-            ppldat = SMathString(Computation.NumericCalculation(Entry.Create(args(0)), context).obj.ToString)
+            Dim info As String = SMathString(Computation.NumericCalculation(Entry.Create(args(0)), context).obj.ToString)
 
 
             Dim results As New List(Of Term)
 
-            results.Add(New Term(ppldat, TermType.Text, 0))
+            results.Add(New Term(info, TermType.Text, 0))
 
             result = results.ToArray
             handled = True
