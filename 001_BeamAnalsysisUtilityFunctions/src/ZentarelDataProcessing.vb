@@ -57,7 +57,7 @@ Module ZentarelDataProcessing
             mLen = mLen + SpanLst(i)
         Next
         ' At least 100 points, 12 per unit of total length: a beam 20 long gives 240.
-        NpointsSpan = Max(mLen * 12, 100)
+        NpointsSpan = Max(mLen * 12, MinNpointsSpan)
 
         Call SplitToEDataList(EData, context, EDataLst, eVn)
         Call SplitToIDataList(IData, context, IDataLst, iVn)
@@ -143,12 +143,12 @@ Module ZentarelDataProcessing
                 eDisa(i + 1) = EDataLst(i).La
                 eDisb(i + 1) = EDataLst(i).Lb
 
-                ' Equal end values give type 1 (constant); otherwise type 2 takes both end values.
+                ' Equal end values give Constant_E; otherwise Linear_E takes both end values.
                 ' E is multiplied by 144, so 29000 becomes 4,176,000.
                 If EDataLst(i).Wa = EDataLst(i).Wb Then
-                    Call EvnData(i + 1, 1, EDataLst(i).Wa * (12.0 * 12.0), 0.0, 0.0, 0.0, EDataLst(i).La, EDataLst(i).Lb)
+                    Call EvnData(i + 1, Constant_E, EDataLst(i).Wa * (12.0 * 12.0), 0.0, 0.0, 0.0, EDataLst(i).La, EDataLst(i).Lb)
                 Else
-                    Call EvnData(i + 1, 2, 0.0, 0.0, EDataLst(i).Wa * (12.0 * 12.0), EDataLst(i).Wb * (12.0 * 12.0), EDataLst(i).La, EDataLst(i).Lb)
+                    Call EvnData(i + 1, Linear_E, 0.0, 0.0, EDataLst(i).Wa * (12.0 * 12.0), EDataLst(i).Wb * (12.0 * 12.0), EDataLst(i).La, EDataLst(i).Lb)
                 End If
             Next
         End If
@@ -162,9 +162,9 @@ Module ZentarelDataProcessing
                 iDisb(i + 1) = IDataLst(i).Lb
 
                 If IDataLst(i).Wa = IDataLst(i).Wb Then
-                    Call IvnData(i + 1, 1, IDataLst(i).Wa / (12.0 * 12.0 * 12.0 * 12.0), 0.0, 0.0, 0.0, IDataLst(i).La, IDataLst(i).Lb)
+                    Call IvnData(i + 1, Constant_I, IDataLst(i).Wa / (12.0 * 12.0 * 12.0 * 12.0), 0.0, 0.0, 0.0, IDataLst(i).La, IDataLst(i).Lb)
                 Else
-                    Call IvnData(i + 1, 2, 0.0, 0.0, IDataLst(i).Wa / (12.0 * 12.0 * 12.0 * 12.0), IDataLst(i).Wb / (12.0 * 12.0 * 12.0 * 12.0), IDataLst(i).La, IDataLst(i).Lb)
+                    Call IvnData(i + 1, Linear_I, 0.0, 0.0, IDataLst(i).Wa / (12.0 * 12.0 * 12.0 * 12.0), IDataLst(i).Wb / (12.0 * 12.0 * 12.0 * 12.0), IDataLst(i).La, IDataLst(i).Lb)
                 End If
             Next
         End If

@@ -17,27 +17,27 @@ Public Class clsPier
     Public Typ As Integer
 
     ''' <summary>
-    ''' Types 3 and 4 are stored in Typ as 10, so the end-node checks below must read TmpType, which
+    ''' FIXED and FreeEND are stored in Typ as ROLLER, so the end-node checks below must read TmpType, which
     ''' keeps the type as passed in.
     ''' </summary>
     Public Sub Initialize(ByVal Node As Integer, ByVal Ls As Double, ByVal sType As Integer, ByVal NodeCnt As Integer)
         Dim TmpType As Integer = sType
         ID = Node
         x = Ls
-        If sType = 4 Then sType = 10
-        If sType = 3 Then sType = 10
+        If sType = FreeEND Then sType = ROLLER
+        If sType = FIXED Then sType = ROLLER
         Typ = sType
         Ky = -1
         Kmz = 0
         Kx = 0
-        If sType = 2 Then Ky = 0
+        If sType = HINGE Then Ky = 0
         Select Case Node
             Case 1
                 Select Case TmpType
-                    Case 3
+                    Case FIXED
                         Kmz = -1
                         Kx = 0
-                    Case 4
+                    Case FreeEND
                         Ky = 0
                         Kmz = 0
                         Kx = 0
@@ -49,10 +49,10 @@ Public Class clsPier
             ' this branch is skipped.
             Case NodeCnt
                 Select Case TmpType
-                    Case 3
+                    Case FIXED
                         Kmz = -1
                         Kx = 0
-                    Case 4
+                    Case FreeEND
                         Ky = 0
                         Kmz = 0
                         Kx = 0

@@ -33,8 +33,8 @@ Public Class clsSpan
         End If
         ' Each line assigns the result of a comparison. For a single span the next statement
         ' overwrites this one, so only REnd decides.
-        If ID = 1 Then CantileverEnd = LEnd = 4
-        If ID = SpanCnt Then CantileverEnd = REnd = 4
+        If ID = 1 Then CantileverEnd = LEnd = FreeEND
+        If ID = SpanCnt Then CantileverEnd = REnd = FreeEND
     End Sub
 
     Public Sub AssignDisplacements()

@@ -40,7 +40,7 @@ Public Class clsSpanLoad_D
         Select Case Typ
             ' Point load Wa at La, so RL + RR = -Wa. Example: L 4, La 1 and Wa 10 give RL -8.4375,
             ' RR -1.5625, ML 5.625 and MR 1.875.
-            Case 3
+            Case POINT
                 p = Wa
                 RL = -Wa * (L - La) ^ 2 * (L + 2 * La) / L ^ 3
                 RR = -Wa - RL
@@ -48,12 +48,12 @@ Public Class clsSpanLoad_D
                 MR = Wa * La ^ 2 * (L - La) / L ^ 2
             ' Concentrated moment Wa at La. The reactions form a couple (RR = -RL) and carry no
             ' net force.
-            Case 2
+            Case MOMENT
                 RL = 6 * Wa * La * (L - La) / L ^ 3
                 RR = -RL
                 ML = Wa * (L ^ 2 - 4 * L * La + 3 * La ^ 2) / L ^ 2
                 MR = -Wa * (3 * La ^ 2 - 2 * L * La) / L ^ 2
-            Case 1
+            Case Linear
                 ' With Lb <= La the load counts as empty: p, the reactions and the end moments are
                 ' left as they were, which is zero on a new object.
                 If Lb <= La Then wRate = 0 : Exit Sub
@@ -70,14 +70,14 @@ Public Class clsSpanLoad_D
                 MR = RL * L + ML + Wa * (L - La) ^ 2 / 2 + wRate * (L - La) ^ 3 / 6 - Wb * (L - Lb) ^ 2 / 2 - wRate * (L - Lb) ^ 3 / 6
             ' Imposed end rotation Wa, at the left end when La = 0 and otherwise at the right. The
             ' near-end moment has magnitude 4EI/L times Wa and the far-end one 2EI/L times Wa.
-            Case 4
+            Case Rotation
                 RL = Wa * 6 * EI / L ^ 2
                 RR = -RL
                 ML = -Wa * 2 * EI / L * IIf(La = 0, 2, 1)
                 MR = Wa * 2 * EI / L * IIf(La = 0, 1, 2)
             ' Imposed end displacement Wa, with the same end choice as above, giving the 12EI/L^3
             ' shear and 6EI/L^2 moment terms.
-            Case 5
+            Case DISPLACEMENT
                 RL = Wa * 12 * EI / L ^ 3 * IIf(La = 0, 1, -1)
                 RR = -RL
                 ML = -Wa * 6 * EI / L ^ 2 * IIf(La = 0, 1, -1)
@@ -90,7 +90,7 @@ Public Class clsSpanLoad_D
     Public Function Shear0(ByVal x As Double) As Double
         Dim x1, S As Double
         Select Case Me.Typ
-            Case 3
+            Case POINT
                 x1 = x - Me.La
                 If x1 < 0 Then
                     S = Me.RL
@@ -106,7 +106,7 @@ Public Class clsSpanLoad_D
                             S = Me.RL + IIf(AnalysisOption = AnalysisOptions.Beam, Me.Wa, 0)
                     End Select
                 End If
-            Case 1
+            Case Linear
 
                 Select Case x
                     Case Is <= Me.La
@@ -118,7 +118,7 @@ Public Class clsSpanLoad_D
                         ' Wa 2, wRate 1 and s 2 give RL + 6.
                         S = Me.RL + (Me.Wa + Me.wRate * (x - Me.La) / 2) * (x - Me.La)
                 End Select
-            Case 2, 4, 5
+            Case MOMENT, Rotation, DISPLACEMENT
                 S = Me.RL
         End Select
         Shear0 = S
@@ -128,7 +128,7 @@ Public Class clsSpanLoad_D
     Public Function Moment0(ByVal x As Double) As Double
         Dim M As Double
         Select Case Me.Typ
-            Case 1
+            Case Linear
                 Select Case x
                     Case Is <= Me.La
                         M = Me.ML + Me.RL * x
@@ -140,16 +140,16 @@ Public Class clsSpanLoad_D
                     Case Else
                         M = Me.ML + Me.RL * x + Me.Wa * (x - Me.La) ^ 2 / 2 + Me.wRate * (x - Me.La) ^ 3 / 6
                 End Select
-            Case 3
+            Case POINT
                 M = Me.ML + Me.RL * x + IIf(x <= Me.La, 0, Me.Wa * (x - Me.La))
-            Case 2
+            Case MOMENT
                 If Me.La = 0 Then
                     M = 0
                 Else
                     ' The applied moment drops M by Wa just past La.
                     M = Me.ML + Me.RL * x + IIf(x <= Me.La, 0, -Me.Wa)
                 End If
-            Case 4, 5
+            Case Rotation, DISPLACEMENT
                 M = Me.ML + Me.RL * x
         End Select
         Moment0 = M
@@ -162,11 +162,11 @@ Public Class clsSpanLoad_D
     Public Function Displ0(ByVal x As Double) As Double
         Dim D As Double
         Select Case Me.Typ
-            Case 3
+            Case POINT
                 D = (0.5 * Me.ML * x ^ 2 + Me.RL * (x ^ 3) / 6 + Me.Wa * IIf(x <= Me.La, 0, (x - Me.La) ^ 3) / 6) / Spans(Me.SpanNo).EI
-            Case 2
+            Case MOMENT
                 D = (Me.ML * x ^ 2 / 2 + Me.RL * x ^ 3 / 6 - 0.5 * Me.Wa * (IIf(x <= Me.La, 0, x - Me.La)) ^ 2) / Spans(Me.SpanNo).EI
-            Case 1
+            Case Linear
                 Select Case x
                     Case Is <= Me.La
                         D = (Me.ML * x ^ 2 / 2 + Me.RL * x ^ 3 / 6) / Spans(Me.SpanNo).EI
@@ -178,14 +178,14 @@ Public Class clsSpanLoad_D
                     Case Else
                         D = (Me.ML * x ^ 2 / 2 + Me.RL * x ^ 3 / 6 + Me.Wa * (x - Me.La) ^ 4 / 24 + Me.wRate * (x - Me.La) ^ 5 / 120) / Spans(Me.SpanNo).EI
                 End Select
-            Case 4
+            Case Rotation
                 If Me.La = 0 Then
                     ' This gives 0 with slope Wa at x = 0, and 0 with zero slope at x = L.
                     D = Me.Wa * (x - 2 * x ^ 2 / Me.L + x ^ 3 / Me.L ^ 2)
                 Else
                     D = Me.Wa * (-x ^ 2 / Me.L + x ^ 3 / Me.L ^ 2)
                 End If
-            Case 5
+            Case DISPLACEMENT
                 If Me.La = 0 Then
                     ' The displacement is Wa at x = 0 and falls to 0 at x = L, with zero slope at
                     ' both ends.
@@ -204,11 +204,11 @@ Public Class clsSpanLoad_D
         ' Returns the slope of the deflected beam centerline
         Dim Rot As Double
         Select Case Me.Typ
-            Case 3
+            Case POINT
                 Rot = (Me.ML * x + 0.5 * Me.RL * x ^ 2 + 0.5 * Me.Wa * (IIf(x <= Me.La, 0, ((x - Me.La) ^ 2)))) / Spans(Me.SpanNo).EI
-            Case 2
+            Case MOMENT
                 Rot = (Me.ML * x + 0.5 * Me.RL * x ^ 2 - Me.Wa * IIf(x <= Me.La, 0, x - Me.La)) / Spans(Me.SpanNo).EI
-            Case 1
+            Case Linear
                 Select Case x
                     Case Is <= Me.La
                         Rot = (Me.ML * x + 0.5 * Me.RL * x ^ 2) / Spans(Me.SpanNo).EI
@@ -217,13 +217,13 @@ Public Class clsSpanLoad_D
                     Case Else
                         Rot = (Me.ML * x + 0.5 * Me.RL * x ^ 2 + Me.Wa * ((x - Me.La) ^ 3) / 6 + Me.wRate * ((x - Me.La) ^ 4) / 24) / Spans(Me.SpanNo).EI
                 End Select
-            Case 4
+            Case Rotation
                 If Me.La = 0 Then
                     Rot = Me.Wa * (1 - 4 * x / Me.L + 3 * x ^ 2 / Me.L ^ 2)
                 Else
                     Rot = Me.Wa * (-2 * x / Me.L + 3 * x ^ 2 / Me.L ^ 2)
                 End If
-            Case 5
+            Case DISPLACEMENT
                 If Me.La = 0 Then
                     Rot = Me.Wa * (-6 * x / Me.L ^ 2 + 6 * x ^ 2 / Me.L ^ 3)
                 Else

@@ -55,7 +55,7 @@ Module ralmefenDataProcessing
         Next
         ' The point count grows with total length but has a floor of 100. A total of 20 gives 240
         ' points; a total of 5 gives 100.
-        NpointsSpan = CInt(Math.Max(tLength * 12.0, 100.0))
+        NpointsSpan = CInt(Math.Max(tLength * 12.0, MinNpointsSpan))
 
         '#################### ####################
         ksi = ExtractKsi(EData, context, varName)
@@ -385,17 +385,17 @@ Module ralmefenDataProcessing
                 Case 0 To L11
                     iii = i
                     Loads(ii) = New clsLoad
-                    Loads(ii).InitializeBasicLoads(1, uLd(iii).Wa, uLd(iii).Wb,
+                    Loads(ii).InitializeBasicLoads(Linear, uLd(iii).Wa, uLd(iii).Wb,
                                        uLd(iii).La, uLd(iii).Lb, "")
                 Case L11 + 1 To L12
                     iii = i - L11 - 1
                     Loads(ii) = New clsLoad
-                    Loads(ii).InitializeBasicLoads(3, pLd(iii).Wa, 0.0,
+                    Loads(ii).InitializeBasicLoads(POINT, pLd(iii).Wa, 0.0,
                           pLd(iii).La, 0.0, "")
                 Case L12 + 1 To L13
                     iii = i - L12 - 1
                     Loads(ii) = New clsLoad
-                    Loads(ii).InitializeBasicLoads(2, mLd(iii).Wa, 0.0,
+                    Loads(ii).InitializeBasicLoads(MOMENT, mLd(iii).Wa, 0.0,
                                        mLd(iii).La, 0.0, "")
             End Select
         Next i
@@ -424,7 +424,7 @@ Module ralmefenDataProcessing
         Dim SP1 As Double, SPMAX As Double, x1 As Double, y1 As Double
         With BasicLoad
             'UDLs
-            If .Typ = 1 Then
+            If .Typ = Linear Then
                 ' The slope needs La different from Lb. For span 10..20 and a load from 5 to 15
                 ' going 2 to 4, the slope is 0.2 and the load is clipped to local 0..5 with
                 ' intensities 3 and 4.
@@ -533,7 +533,7 @@ Module ralmefenDataProcessing
             ' At a hinge the pier rotation keeps only the left span's stiffness. The right span
             ' gets its own rotation at index i + SpanCnt + 1, and the far-end coupling moves to
             ' that index.
-            If Piers(i).Typ = 2 Then  ' hinge joint
+            If Piers(i).Typ = HINGE Then  ' hinge joint
                 AFEI6 = 6.0 * Spans(i).EI_L2
                 AFEI = -6.0 * Spans(i - 1).EI_L2
                 AFX(i, i) = 4.0 * Spans(i - 1).EI_L
@@ -611,7 +611,7 @@ Module ralmefenDataProcessing
         For i = 2 To SpanCnt
             ' At a hinge the pier entry keeps only MR of the left span, and the extra hinge entry
             ' takes -ML of the right span.
-            If Piers(i).Typ = 2 Then
+            If Piers(i).Typ = HINGE Then
                 JointC(2 + SpanCnt + i) = 0.0 : JointC(3 + 2 * SpanCnt + i) = 0.0
                 For j = 0 To SpanLoadsD.Count - 1
                     With SpanLoadsD.Item(j)
@@ -660,7 +660,7 @@ Module ralmefenDataProcessing
                 End If
                 ' At a hinge the pier rotation goes only to the left span; the right span uses the
                 ' separate hinge rotation.
-                If PierNo < SpanCnt + 1 And (Not (Piers(PierNo).Typ = 2) Or Indx(i) < SpanCnt + 3) Then
+                If PierNo < SpanCnt + 1 And (Not (Piers(PierNo).Typ = HINGE) Or Indx(i) < SpanCnt + 3) Then
                     sLoad = New clsSpanLoad_D
                     sLoad.Initialize(PierNo, j, JointDisplVector(i - 1), 0.0, 0.0, 0.0)
                     SpanLoadsD.Add(sLoad)
@@ -754,13 +754,13 @@ XXX:
 
 
         Next i
-        If AnalysisOption <> 3 Then
+        If AnalysisOption <> SETTLEMENTS Then
             For j = 1 To LoadCnt
                 With Loads(j)
                     If .La > 0 And .La < Spans(SpanCnt).L2 Then
                         'point load
                         Call PushDoubleArray(LoadX, .La)
-                        If .Typ <> 1 Then
+                        If .Typ <> Linear Then
                             Call PushDoubleArray(LoadX, .La + (10 ^ (-6)))
 
                         ' Distributed loads add their end instead of an offset point. Only
@@ -836,13 +836,13 @@ XXX:
 
 
         Next I
-        If AnalysisOption <> 3 Then
+        If AnalysisOption <> SETTLEMENTS Then
             For J = 1 To LoadCnt
                 With Loads(J)
                     If .La > 0 And .La < Spans(SpanCnt).L2 Then
                         'point load
                         Call PushDoubleArray(LoadX, .La)
-                        If .Typ <> 1 Then
+                        If .Typ <> Linear Then
                             Call PushDoubleArray(LoadX, .La + (10 ^ (-6)))
 
                         ElseIf .Lb > 0 And .Lb < Spans(SpanCnt).L2 Then

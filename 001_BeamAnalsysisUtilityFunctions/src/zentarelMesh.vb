@@ -8,11 +8,11 @@ Module zentarelMesh
   Sub EvnData(i As Integer, xeType As Integer, ConstVal As Double, CurveVal As String, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
     eType(i) = xeType
     Select Case xeType
-      Case 1 'constant load
-        eConstVal(i) = ConstVal : eValA(i) = 0 : eValB(i) = 0 : eExp(i) = "N/A"
-      Case 2 'linear load
-        eConstVal(i) = 0 : eExp(i) = "N/A" : eValA(i) = LinearStr : eValB(i) = LinearEnd
-      Case 3 'curve load
+      Case Constant_E 'constant load
+        eConstVal(i) = ConstVal : eValA(i) = 0 : eValB(i) = 0 : eExp(i) = NA
+      Case Linear_E 'linear load
+        eConstVal(i) = 0 : eExp(i) = NA : eValA(i) = LinearStr : eValB(i) = LinearEnd
+      Case Exponential_E 'curve load
         eConstVal(i) = 0 : eValA(i) = 0 : eValB(i) = 0 : eExp(i) = CurveVal
     End Select
     eDisa(i) = SegStr : eDisb(i) = SegEnd
@@ -24,11 +24,11 @@ Module zentarelMesh
   Sub IvnData(i As Integer, xiType As Integer, ConstVal As Double, CurveVal As String, LinearStr As Double, LinearEnd As Double, SegStr As Double, SegEnd As Double)
     iType(i) = xiType
     Select Case xiType
-    Case 1 'constant load
-      iConstVal(i) = ConstVal : iValA(i) = 0 : iValB(i) = 0 : iExp(i) = "N/A"
-    Case 2 'linear load
-      iConstVal(i) = 0 : iExp(i) = "N/A" : iValA(i) = LinearStr : iValB(i) = LinearEnd
-    Case 3 'curve load
+    Case Constant_I 'constant load
+      iConstVal(i) = ConstVal : iValA(i) = 0 : iValB(i) = 0 : iExp(i) = NA
+    Case Linear_I 'linear load
+      iConstVal(i) = 0 : iExp(i) = NA : iValA(i) = LinearStr : iValB(i) = LinearEnd
+    Case Exponential_I 'curve load
       iConstVal(i) = 0 : iValA(i) = 0 : iValB(i) = 0 : iExp(i) = CurveVal
     End Select
     iDisa(i) = SegStr : iDisb(i) = SegEnd
@@ -211,12 +211,12 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Next i
     
     Select Case eType(reg)
-      Case 1
+      Case Constant_E
         val = eConstVal(reg)
-      Case 2
+      Case Linear_E
         ' Example: region 0 to 4 with values 100 and 200 gives 125 at x = 1.
         val = (eValB(reg) - eValA(reg)) / (eDisb(reg) - eDisa(reg)) * (Dis - eDisa(reg)) + eValA(reg)
-      Case 3
+      Case Exponential_E
         val = doExpr(eExp(reg), "x", Dis)
     End Select
     GetE = val
@@ -227,11 +227,11 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
       If Dis <= iDisb(i) And Dis > iDisa(i) Then reg = i : Exit For
     Next i
     Select Case iType(reg)
-      Case 1
+      Case Constant_I
         val = iConstVal(reg)
-      Case 2
+      Case Linear_I
         val = (iValB(reg) - iValA(reg)) / (iDisb(reg) - iDisa(reg)) * (Dis - iDisa(reg)) + iValA(reg)
-      Case 3
+      Case Exponential_I
         val = doExpr(iExp(reg), "x", Dis)
     End Select
     GetI = val
