@@ -21,9 +21,9 @@ namespace PdfFileType {
 
         public PrintPdf() { }
 
-        public PrintPdf(Stream stream, RegionsEnumerator enumerator, PageModel PageModel) {
+        public PrintPdf(Stream stream, RegionsEnumerator enumerator, PageModel pageModel) {
             this.stream = stream;
-            this.pageModel = PageModel;
+            this.pageModel = pageModel;
             this.enumerator = enumerator;
 
             this.BeginExport += new PrintEventHandler(doc_BeginExport);
@@ -70,9 +70,9 @@ namespace PdfFileType {
                 page.Orientation = pageModel.Orientation== PageOrientation.Landscape ? PdfSharp.PageOrientation.Landscape : PdfSharp.PageOrientation.Portrait;
                 // Page-model units are taken at 96 per inch and PDF points at 72 per inch, so the
                 // factor is 72/96. An 800-unit width becomes a 600-point PDF page.
-                double scale2 = 0.75;
-                page.Width = new XUnit(pageModel.Size.Width * scale2);
-                page.Height = new XUnit(pageModel.Size.Height * scale2);
+                double pointsPerUnit = 0.75;
+                page.Width = new XUnit(pageModel.Size.Width * pointsPerUnit);
+                page.Height = new XUnit(pageModel.Size.Height * pointsPerUnit);
                 using (XGraphics xGr = XGraphics.FromPdfPage(page)) {
                     // The doubled bitmap is squeezed into the page rectangle, which gives the
                     // image a higher density than the page-model units.

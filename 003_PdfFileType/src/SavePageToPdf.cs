@@ -63,7 +63,7 @@ namespace PdfFileType {
                             context.PageModel.Active = true;
                         }
                         if (context.PageModel.Active) {
-                            double ratio = ((double)pictureRegion.Size.Height) / ((double)pictureRegion.Size.Width);
+                            double ratio = (double)pictureRegion.Size.Height / pictureRegion.Size.Width;
                             int width = context.PageModel.Size.Width - context.PageModel.Margins.Left - context.PageModel.Margins.Right;
                             // Only the vertical offset is scaled. An image wider than the printable
                             // width advances y by its scaled height, for example 1700x2200 into 600
