@@ -20,8 +20,7 @@ Module CommonModule
     End Function
 
     Function ModifySeparator(arg As String) As String
-        Dim temp As String = arg
-        Return temp
+        Return arg
     End Function
 
     <System.Runtime.CompilerServices.Extension>
@@ -112,15 +111,15 @@ Module CommonModule
     ''' 1 kip = 1000 lbf = 4448.2216152605 N
     Function ExtractKip(InputTerm() As Term, ByRef context As SMath.Math.Store, ByRef msg As String) As Double
         Dim ty As TNumber = SMath.Math.Computation.NumericCalculation(InputTerm, context)
-        Dim IsUnitKiloGrammeterPerSecondPerSecond As Boolean = (GetUnit(ty) = "'kg*'m/'s^2")
-        Dim IsUnitPoundFooterPerSecondPerSecond As Boolean = (GetUnit(ty) = "'lbf*'ft/'s^2")
+        Dim IsUnitKiloGramMeterPerSecondPerSecond As Boolean = (GetUnit(ty) = "'kg*'m/'s^2")
+        Dim IsUnitPoundFootPerSecondPerSecond As Boolean = (GetUnit(ty) = "'lbf*'ft/'s^2")
         Dim IsUnit1 As Boolean = (GetUnit(ty) = "1")
 
-        If (IsUnitKiloGrammeterPerSecondPerSecond Or IsUnitPoundFooterPerSecondPerSecond Or IsUnit1) Then
-            If (IsUnitKiloGrammeterPerSecondPerSecond) Then
+        If (IsUnitKiloGramMeterPerSecondPerSecond Or IsUnitPoundFootPerSecondPerSecond Or IsUnit1) Then
+            If (IsUnitKiloGramMeterPerSecondPerSecond) Then
                 ' kg*m/s^2 is newtons, so 4448.2216 N gives 1 kip.
                 ExtractKip = ty.obj.ToDouble() / 4448.2216152605
-            ElseIf (IsUnitPoundFooterPerSecondPerSecond) Then
+            ElseIf (IsUnitPoundFootPerSecondPerSecond) Then
                 ExtractKip = ty.obj.ToDouble() / 1000
             ElseIf (GetMeasureSystem(context) = "METRIC") Then
                 ExtractKip = ty.obj.ToDouble() / 4448.2216152605
@@ -165,15 +164,15 @@ Module CommonModule
     ''' 1 kip*ft = 1000 lbf*ft = 1355.817948331401 N*m
     Function ExtractKipFt(InputTerm() As Term, ByRef context As SMath.Math.Store, ByRef msg As String) As Double
         Dim ty As TNumber = SMath.Math.Computation.NumericCalculation(InputTerm, context)
-        Dim IsUnitKiloGrammeterSqPerSecondSq As Boolean = (GetUnit(ty) = "'kg*'m^2/'s^2")
-        Dim IsUnitPoundFooterSqPerSecondSq As Boolean = (GetUnit(ty) = "'lbf*'ft^2/'s^2")
+        Dim IsUnitKiloGramMeterSqPerSecondSq As Boolean = (GetUnit(ty) = "'kg*'m^2/'s^2")
+        Dim IsUnitPoundFootSqPerSecondSq As Boolean = (GetUnit(ty) = "'lbf*'ft^2/'s^2")
         Dim IsUnit1 As Boolean = (GetUnit(ty) = "1")
 
-        If (IsUnitKiloGrammeterSqPerSecondSq Or IsUnitPoundFooterSqPerSecondSq Or IsUnit1) Then
-            If (IsUnitKiloGrammeterSqPerSecondSq) Then
+        If (IsUnitKiloGramMeterSqPerSecondSq Or IsUnitPoundFootSqPerSecondSq Or IsUnit1) Then
+            If (IsUnitKiloGramMeterSqPerSecondSq) Then
                 ' kg*m^2/s^2 is N*m, so 1355.82 N*m gives 1 kip*ft.
                 ExtractKipFt = ty.obj.ToDouble() / 1355.817948331401
-            ElseIf (IsUnitPoundFooterSqPerSecondSq) Then
+            ElseIf (IsUnitPoundFootSqPerSecondSq) Then
                 ExtractKipFt = ty.obj.ToDouble() / 1000
             ElseIf (GetMeasureSystem(context) = "METRIC") Then
                 ExtractKipFt = ty.obj.ToDouble() / 1355.817948331401
