@@ -359,7 +359,7 @@ Module CombineMatrixModule
         Dim TmpStr As String = ""
         Dim CompareStr As String = ""
         Dim DSep As String = DataSeparator()
-        Dim BMS As TNumber = CType(NumericCalculation(args, context), TNumber)
+        Dim BMS As TNumber = NumericCalculation(args, context)
         CompareStr = ModifySeparator(BMS.obj.ToString)
 
         If IsTSystem(args, context) Then

@@ -557,13 +557,13 @@ fault:
 
     Private Function Numeric_Parse_Case0(ByVal xStr As String) As Double
 
-        Numeric_Parse_Case0 = CDbl(Val(Trim(xStr)) / 12)
+        Numeric_Parse_Case0 = Val(Trim(xStr)) / 12
 
     End Function
 
     Private Function Numeric_Parse_Case1(ByVal xStr As String) As Double
 
-        Numeric_Parse_Case1 = CDbl(Val(Trim(xStr)))
+        Numeric_Parse_Case1 = Val(Trim(xStr))
 
     End Function
 
@@ -586,13 +586,13 @@ fault:
                 xN = Trim(xStr)
                 ' Val stops at the first character it cannot read, so a trailing inch mark is
                 ' ignored: "6"" gives 6.
-                retval = CDbl(Val(xN))
+                retval = Val(xN)
 
 
             ' When no slash follows, only the text before the first space is used.
             Case 1      '... numeric unit with integral part only
                 xU = Trim(Mid(xStr, 1, xx - 1))
-                retval = CDbl(Val(xU))
+                retval = Val(xU)
 
             Case 2      '... numeric unit with fractional part only
                 xN = Trim(Mid(xStr, x3 + 1))     '... strip leading and ending blanks
@@ -606,7 +606,7 @@ fault:
                 ' trailing inch mark, is the denominator. "3/8"" gives 0.375.
                 xD = Trim(Mid(xStr, 1, x3 - 1))
                 xN = Trim(Mid(xStr, x3 + 1, xLenx))
-                retval = CDbl(Val(xD) / Val(xN))
+                retval = Val(xD) / Val(xN)
 
             Case 3      '... numeric unit with integral and fractional parts
 
@@ -625,7 +625,7 @@ fault:
                 xN = Trim(Mid(xStr, x3 + 1, xLenx))
                 Dim xd1 As String = xN
                 ' Example: "6 1/2"" gives 6 + 1/2 = 6.5 inches.
-                retval = CDbl(Val(x7) + Val(xD) / Val(xd1))
+                retval = Val(x7) + Val(xD) / Val(xd1)
 
         End Select
 
