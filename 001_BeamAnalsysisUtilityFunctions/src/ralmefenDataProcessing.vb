@@ -741,15 +741,15 @@ XXX:
         For i = 1 To SpanCnt
             If i = 1 Then
                 Call PushDoubleArray(XCalc, 0) 'some constant value
-                Call PushDoubleArray(XCalc, 0.000001) 'adding additional arrya with other variable
+                Call PushDoubleArray(XCalc, SMALL_LENGTH) 'adding additional array with other variable
             Else
                 j = CurrentDListIndex(XCalc)
-                Call PushDoubleArray(XCalc, XCalc(j - 1) + 10 ^ -6)
+                Call PushDoubleArray(XCalc, XCalc(j - 1) + SMALL_LENGTH)
             End If
             For jj = 1 To NumPoints - 1
                 Call PushDoubleArray(XCalc, Spans(i).L1 + Spans(i).L / NumPoints * jj)
             Next jj
-            Call PushDoubleArray(XCalc, Spans(i).L2 - 10 ^ (-6))
+            Call PushDoubleArray(XCalc, Spans(i).L2 - SMALL_LENGTH)
             Call PushDoubleArray(XCalc, Spans(i).L2)
 
 
@@ -761,7 +761,7 @@ XXX:
                         'point load
                         Call PushDoubleArray(LoadX, .La)
                         If .Typ <> Linear Then
-                            Call PushDoubleArray(LoadX, .La + (10 ^ (-6)))
+                            Call PushDoubleArray(LoadX, .La + SMALL_LENGTH)
 
                         ' Distributed loads add their end instead of an offset point. Only
                         ' positions strictly inside the beam are added.
@@ -823,15 +823,15 @@ XXX:
         For I = 1 To SpanCnt
             If I = 1 Then
                 Call PushDoubleArray(XCalc, 0) 'some constant value
-                Call PushDoubleArray(XCalc, 0.000001) 'adding additional arrya with other variable
+                Call PushDoubleArray(XCalc, SMALL_LENGTH) 'adding additional array with other variable
             Else
                 J = CurrentDListIndex(XCalc)
-                Call PushDoubleArray(XCalc, XCalc(J - 1) + 10 ^ -6)
+                Call PushDoubleArray(XCalc, XCalc(J - 1) + SMALL_LENGTH)
             End If
             For i1 = 1 To NOSEG(I - 1) - 1
                 Call PushDoubleArray(XCalc, Spans(I).L1 + Spans(I).L / NOSEG(I - 1) * i1)
             Next i1
-            Call PushDoubleArray(XCalc, Spans(I).L2 - 10 ^ (-6))
+            Call PushDoubleArray(XCalc, Spans(I).L2 - SMALL_LENGTH)
             Call PushDoubleArray(XCalc, Spans(I).L2)
 
 
@@ -843,7 +843,7 @@ XXX:
                         'point load
                         Call PushDoubleArray(LoadX, .La)
                         If .Typ <> Linear Then
-                            Call PushDoubleArray(LoadX, .La + (10 ^ (-6)))
+                            Call PushDoubleArray(LoadX, .La + SMALL_LENGTH)
 
                         ElseIf .Lb > 0 And .Lb < Spans(SpanCnt).L2 Then
                             'UDL
@@ -896,7 +896,7 @@ XXX:
         Dim LocalX As Double = GlobalX - Spans(SpanNo).L1
         ' The limit is a little above 1e-6, so points offset 1e-6 past a span start are evaluated
         ' exactly at the start.
-        If LocalX <= 10 ^ -6 * 1.1 Then LocalX = 0.0
+        If LocalX <= SMALL_LENGTH * 1.1 Then LocalX = 0.0
         Mom = 0.0 : Shear = 0.0 : Defl = 0.0 : Rot = 0.0
         For j = 0 To SpanLoadsD.Count - 1
             With SpanLoadsD.Item(j)

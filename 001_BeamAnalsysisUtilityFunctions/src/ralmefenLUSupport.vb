@@ -58,7 +58,7 @@ Module ralmefenLUSupport
     End Sub
 
     Sub XXXSort_Arr(ByVal Arr() As Double)
-        'Qiuck insertion sort
+        'Quick insertion sort
 
         Dim i As Long, j As Long, Value As Double
         For i = 2 To UBound(Arr)
