@@ -262,7 +262,7 @@ LErr:
 
             For Node As Integer = 1 To mod_nNp
 
-                If Abs(mod_X(Node) - sDis(Sup)) <= 0.001 Then
+                If Abs(mod_X(Node) - sDis(Sup)) <= mod_PREC Then
 
                     pDisV = 0
                     mDisV = 0
@@ -271,9 +271,9 @@ LErr:
 
                         ' Every load found at a node is added; slots past the loads read as
                         ' errors and are skipped.
-                        If Abs(mod_X(Node) - pDis(a)) <= 0.001 Then pDisV += pLoad(a)
+                        If Abs(mod_X(Node) - pDis(a)) <= mod_PREC Then pDisV += pLoad(a)
 
-                        If Abs(mod_X(Node) - mDis(a)) <= 0.001 Then mDisV += mLoad(a)
+                        If Abs(mod_X(Node) - mDis(a)) <= mod_PREC Then mDisV += mLoad(a)
 
                     Next a
 
@@ -289,7 +289,7 @@ LErr:
                     If sType(Sup) = PlotSupportModule.SupportType.FIXED Then
                         ' A fixed support at the far end flips its moment sign, and PActive is
                         ' reset for the next support.
-                        If Abs(mod_X(Node) - mod_Span) <= 0.001 Then PActive = -1
+                        If Abs(mod_X(Node) - mod_Span) <= mod_PREC Then PActive = -1
                         SupReact(Sup, 2) = (PActive * mod_nMt(Node)) + mDisV
                         PActive = 1
                     Else

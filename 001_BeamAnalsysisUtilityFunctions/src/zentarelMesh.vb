@@ -248,8 +248,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     ReDim mod_nRest(mod_nEqn)
     For i = 1 To sPn
       For j = 1 To mod_nNp
-        ' Positions match a node within 0.001, in the units of mod_X.
-        If Math.Abs(mod_X(j) - sDis(i)) <= 0.001 Then
+        ' Positions match a node within mod_PREC, in the units of mod_X.
+        If Math.Abs(mod_X(j) - sDis(i)) <= mod_PREC Then
           ' Pin and roller restrain deflection only; fixed restrains deflection and rotation.
           If sType(i) = PlotSupportModule.SupportType.PIN Or sType(i) = PlotSupportModule.SupportType.ROLLER Then
             mod_nRest(2 * j - 1) = 1
@@ -271,7 +271,7 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     For i = 1 To sSn 'SpringSup
       For j = 1 To mod_nNp
         c = 2 * j - 1
-        If Math.Abs(mod_X(j) - ssDis(i)) <= 0.001 Then
+        If Math.Abs(mod_X(j) - ssDis(i)) <= mod_PREC Then
           ' Spring stiffness is added onto the diagonal of oStiff at that node's deflection or
           ' rotation equation.
           If vSs(i) <> 0 Then oStiff(c, c) = oStiff(c, c) + vSs(i) : mod_nSsn(c) = vSs(i)
@@ -289,7 +289,7 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     For i = 1 To fDn
       For j = 1 To mod_nNp
         c = 2 * j - 1
-        If Math.Abs(mod_X(j) - fDis(i)) <= 0.001 Then
+        If Math.Abs(mod_X(j) - fDis(i)) <= mod_PREC Then
           ' The deflection value is scaled by 0.001; the rotation is used as given. A zero leaves
           ' that equation free.
           If vfD(i) <> 0 Then mod_fDisp(c) = vfD(i) * 0.001
@@ -306,7 +306,7 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     For i = 1 To pLn
       For j = 1 To mod_nNp
         ' Point loads go to the deflection equation of the matched node.
-        If Math.Abs(mod_X(j) - pDis(i)) <= 0.001 Then mod_f(2 * j - 1) = mod_f(2 * j - 1) + pLoad(i) : j = mod_nNp
+        If Math.Abs(mod_X(j) - pDis(i)) <= mod_PREC Then mod_f(2 * j - 1) = mod_f(2 * j - 1) + pLoad(i) : j = mod_nNp
       Next j
     Next i
   End Sub
@@ -314,7 +314,7 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Dim i, j As Integer
     For i = 1 To mLn
       For j = 1 To mod_nNp
-        If Math.Abs(mod_X(j) - mDis(i)) <= 0.001 Then mod_f(2 * j) = mod_f(2 * j) + mLoad(i) : j = mod_nNp
+        If Math.Abs(mod_X(j) - mDis(i)) <= mod_PREC Then mod_f(2 * j) = mod_f(2 * j) + mLoad(i) : j = mod_nNp
       Next j
     Next i
   End Sub
@@ -323,8 +323,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Dim i, f1, f2 As Long, j As Long, k As Double, m As Double, n As Double
     For i = 1 To uLn
       For j = 1 To mod_nNp
-        If Math.Abs(mod_X(j) - uDisa(i)) <= 0.001 Then f1 = j
-        If Math.Abs(mod_X(j) - uDisb(i)) <= 0.001 Then f2 = j : If f1 < f2 And f1 <> 0 Then j = mod_nNp
+        If Math.Abs(mod_X(j) - uDisa(i)) <= mod_PREC Then f1 = j
+        If Math.Abs(mod_X(j) - uDisb(i)) <= mod_PREC Then f2 = j : If f1 < f2 And f1 <> 0 Then j = mod_nNp
       Next j
       k = uLoad(i)
       For j = f1 To f2 - 1
@@ -342,8 +342,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Dim M1, M2, v1, v2 As Double
     For i = 1 To tLn
       For j = 1 To mod_nNp
-        If Math.Abs(mod_X(j) - tDisa(i)) <= 0.001 Then ff = j
-        If Math.Abs(mod_X(j) - tDisb(i)) <= 0.001 Then fff = j : If ff < fff And ff <> 0 Then j = mod_nNp
+        If Math.Abs(mod_X(j) - tDisa(i)) <= mod_PREC Then ff = j
+        If Math.Abs(mod_X(j) - tDisb(i)) <= mod_PREC Then fff = j : If ff < fff And ff <> 0 Then j = mod_nNp
       Next j
       If tLoadw1(i) <= tLoadw2(i) Then nInc = True Else nInc = False  'Increasing load or decreasing load (L->R)
       ' Slope of the intensity per unit length; wI and wJ are the intensities at the element ends.
@@ -380,8 +380,8 @@ L0:               MsgBox("ModMeshError", vbCritical, "ModMesh Subroutine")
     Dim F1, F2, FL1, FL2, M1, M2 As Double
     For i = 1 To tLn
       For j = 1 To mod_nNp
-        If Math.Abs(mod_X(j) - tDisa(i)) <= 0.001 Then ff = j
-        If Math.Abs(mod_X(j) - tDisb(i)) <= 0.001 Then fff = j : If ff < fff And ff <> 0 Then j = mod_nNp
+        If Math.Abs(mod_X(j) - tDisa(i)) <= mod_PREC Then ff = j
+        If Math.Abs(mod_X(j) - tDisb(i)) <= mod_PREC Then fff = j : If ff < fff And ff <> 0 Then j = mod_nNp
       Next j
       If tLoadw1(i) <= tLoadw2(i) Then nInc = True Else nInc = False
       w = (tLoadw2(i) - tLoadw1(i)) / Math.Abs(fff - ff)
